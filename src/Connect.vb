@@ -767,7 +767,6 @@ Err:
     ''' </summary>
     Private Shared Sub Application_ItemSend(ByVal Item As Object, ByRef Cancel As Boolean)
         On Error GoTo Err
-        Debugger.Launch()
         Dim lastpos As String = "Application_ItemSend"
         DoLog(3, "Application_ItemSend was called")
         If Item.Class <> OlObjectClass.olMail Then Exit Sub
@@ -1305,7 +1304,7 @@ Err:        Select Case SayError(Err.Description & vbCr _
                 End If
                 MyRibbon.InvalidateControl("UseIdentity")
         End Select
-        SaveSetting("selnemex Outlook AddIn", "Settings", "ReminderDays", activeDays)
+        If control.Id Like "Reminder#" Then SaveSetting("selnemex Outlook AddIn", "Settings", "ReminderDays", activeDays)
         ' All checkbox controls are invalidated so Outlook re-reads their pressed state
         ' through GetPressed.
         If MyRibbon IsNot Nothing Then

@@ -345,21 +345,21 @@ L0:
 
         If Not IsNothing(o) Then
             strType = o.ToString
-            lRetVal = System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+            If System.Runtime.InteropServices.Marshal.IsComObject(o) Then lRetVal = System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
             o = Nothing
             If lRetVal > 1 Then
             End If
         End If
         If Not IsNothing(p) Then
             strType = p.ToString
-            lRetVal = System.Runtime.InteropServices.Marshal.ReleaseComObject(p)
+            If System.Runtime.InteropServices.Marshal.IsComObject(p) Then lRetVal = System.Runtime.InteropServices.Marshal.ReleaseComObject(p)
             p = Nothing
             If lRetVal > 1 Then
             End If
         End If
         If Not IsNothing(q) Then
             strType = q.ToString
-            lRetVal = System.Runtime.InteropServices.Marshal.ReleaseComObject(q)
+            If System.Runtime.InteropServices.Marshal.IsComObject(q) Then lRetVal = System.Runtime.InteropServices.Marshal.ReleaseComObject(q)
             q = Nothing
             If lRetVal > 1 Then
             End If

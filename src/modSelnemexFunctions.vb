@@ -99,9 +99,11 @@ Friend Module modSelnemexFunctions
 
         ' The decrypt result is checked before any copy exists, so a failed decryption leaves no
         ' partial item behind and returns Nothing.
+        showProgress(True)
         Dim myRGFContent As New decryptRGF(MailObject)
+        showProgress(False)
         If Not myRGFContent.success Then
-            Exit Function
+            GoTo Cleanup
         End If
 
         pCurrStep = "Create duplicate of mail object"
