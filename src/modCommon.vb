@@ -246,8 +246,8 @@ L0:
 
         For i = 1 To Len(sVal)
             sChar = Mid(sVal, i, 1)
-            If Asc(sChar) > 127 Then
-                sChar = "&#" & Asc(sChar) & ";"
+            If AscW(sChar) > 127 Then
+                sChar = "&#" & AscW(sChar) & ";"
             End If
             lastSegment = lastSegment & sChar
             If Len(lastSegment) > 50 Then

@@ -33,6 +33,7 @@ Namespace OutlookHost
                 Console.WriteLine(Usage)
                 Return 0
             End If
+            Console.OutputEncoding = New Text.UTF8Encoding(False)
             Dim host As New Host()
             host.Output = Sub(line) Console.WriteLine(line)
             Using input As TextReader = If(args.Length > 0, New StreamReader(args(0)), Console.In)
