@@ -1460,6 +1460,7 @@ Err:        Select Case SayError(Err.Description & vbCr _
                             On Error GoTo Err
                             lastPos = "Before closing inspector 6"
                             Dim keepOriginal As Integer = CInt(Val(GetSetting("selnemex Outlook AddIn", "Settings", "KeepOriginal", "0")))
+                            If Val(readRegistrySetting("DenyKeepOriginal", "")) = 1 Then keepOriginal = 0
                             If maPair.Saved = True And keepOriginal = 0 Then
                                 'delete it if it has been saved (as draft or whatever)
                                 DoLog(3, "Original mailitem seems saved (draft?), so I delete it...")

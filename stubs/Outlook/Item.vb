@@ -4,6 +4,7 @@
 ' and the Find filter of RDOItems.
 Imports System.Collections.Generic
 Imports System.Globalization
+Imports System.IO
 Imports System.Linq
 Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
@@ -67,6 +68,11 @@ Namespace OutlookStandIn
             If props.TryGetValue(tag, v) Then Return v
             Return Nothing
         End Function
+
+        ''' <summary>Puts a value into a property bag; Nothing removes the tag.</summary>
+        Friend Sub SetBag(props As Dictionary(Of Integer, Object), tag As Integer, value As Object)
+            If value Is Nothing Then props.Remove(tag) Else props(tag) = value
+        End Sub
 
         Friend Function NoEmpty(s As String) As String
             Return If(String.IsNullOrEmpty(s), Nothing, s)
@@ -207,10 +213,33 @@ Namespace OutlookStandIn
                 Case PR_ATTACH_LONG_FILENAME, PR_ATTACH_FILENAME : FileName = CStr(value)
                 Case PR_DISPLAY_NAME : DisplayName = CStr(value)
                 Case PR_ATTACH_DATA_BIN : Data = CType(value, Byte())
-                Case Else
-                    If value Is Nothing Then Props.Remove(tag) Else Props(tag) = value
+                Case Else : SetBag(Props, tag, value)
             End Select
         End Sub
+
+        ''' <summary>An attachment made from a path, bytes or an item (as .msg), as Outlook and Redemption take them.</summary>
+        Public Shared Function Make(source As Object) As AttachmentData
+            Dim a As New AttachmentData
+            If TypeOf source Is Byte() Then
+                a.Data = CType(source, Byte())
+                a.FileName = "attachment"
+            ElseIf TypeOf source Is String Then
+                Dim path = CStr(source)
+                a.Data = File.ReadAllBytes(path)
+                a.FileName = path.Substring(Math.Max(path.LastIndexOf("/"c), path.LastIndexOf("\"c)) + 1)
+            Else
+                Dim it = TryCast(source, ItemView)?.Data
+                If it Is Nothing Then Throw New ArgumentException("Cannot attach " & source.GetType().Name)
+                Dim tmp = IO.Path.GetTempFileName()
+                it.WriteMsg(tmp)
+                a.Data = File.ReadAllBytes(tmp)
+                File.Delete(tmp)
+                a.FileName = it.Subject & ".msg"
+                a.Method = 5
+            End If
+            a.DisplayName = a.FileName
+            Return a
+        End Function
 
         Public Function Clone() As AttachmentData
             Dim a As New AttachmentData With {.FileName = FileName, .DisplayName = DisplayName, .Data = CType(Data.Clone(), Byte()), .Method = Method}
@@ -281,6 +310,21 @@ Namespace OutlookStandIn
             End Get
         End Property
 
+        ''' <summary>The folder the item is in; for a new item, the folder Save puts it in.</summary>
+        Public ReadOnly Property Location As FolderData
+            Get
+                Return If(Folder, HomeFolder)
+            End Get
+        End Property
+
+        ''' <summary>Changes the item's content under the lock; the item then has unsaved changes.</summary>
+        Friend Sub Edit(work As Action)
+            SyncLock Profile.Sync
+                work()
+                Saved = False
+            End SyncLock
+        End Sub
+
 #Region "properties"
         Public Function GetProp(key As Object) As Object
             Dim tag = TagOf(key)
@@ -312,7 +356,7 @@ Namespace OutlookStandIn
             SyncLock Profile.Sync
                 If TypeOf value Is [Enum] Then value = CInt(value)
                 If tag = PR_BODY_HTML AndAlso value IsNot Nothing Then Props(PR_BODY) = HtmlToText(CStr(value))
-                If value Is Nothing Then Props.Remove(tag) Else Props(tag) = value
+                SetBag(Props, tag, value)
                 Saved = False
             End SyncLock
         End Sub
@@ -464,7 +508,7 @@ Namespace OutlookStandIn
         ''' <summary>The account this item is sent with: the chosen one, else its store's, else the profile's default.</summary>
         Public Function SendingAccount() As AccountData
             If AccountRef IsNot Nothing Then Return AccountRef
-            Dim f = If(Folder, HomeFolder)
+            Dim f = Location
             If f IsNot Nothing AndAlso f.Store.Account IsNot Nothing AndAlso Not f.Store.IsArchive Then Return f.Store.Account
             Return Profile.DefaultAccount
         End Function
@@ -510,7 +554,7 @@ Namespace OutlookStandIn
             SyncLock Profile.Sync
                 Dim c As New ItemData(Profile)
                 CopyContent(Me, c)
-                c.HomeFolder = If(Folder, HomeFolder)
+                c.HomeFolder = Location
                 Return c
             End SyncLock
         End Function
@@ -578,27 +622,16 @@ Namespace OutlookStandIn
                 x = New XElement("msg", New XAttribute("categories", Categories), New XAttribute("mileage", Mileage))
                 Dim acc = SendingAccount()
                 If acc IsNot Nothing Then x.Add(New XAttribute("account", acc.Name), New XAttribute("accountAddress", acc.SmtpAddress))
-                For Each kv In Props
-                    x.Add(ValueXml("prop", kv.Key, kv.Value))
-                Next
+                x.Add(PropsXml(Props))
                 If Sender IsNot Nothing Then x.Add(Sender.ToXml("sender"))
                 For Each pair In {("to", Recipients), ("replyto", ReplyRecipients)}
                     For Each r In pair.Item2
-                        Dim rx As New XElement(pair.Item1, New XAttribute("name", r.Name), New XAttribute("type", r.Type))
-                        If r.Entry IsNot Nothing Then rx.Add(r.Entry.ToXml("entry"))
-                        For Each kv In r.Props
-                            rx.Add(ValueXml("prop", kv.Key, kv.Value))
-                        Next
-                        x.Add(rx)
+                        x.Add(New XElement(pair.Item1, New XAttribute("name", r.Name), New XAttribute("type", r.Type), r.Entry?.ToXml("entry"), PropsXml(r.Props)))
                     Next
                 Next
                 For Each a In Attachments
-                    Dim ax As New XElement("attachment", New XAttribute("filename", a.FileName), New XAttribute("displayname", a.DisplayName),
-                                           New XAttribute("method", a.Method), New XElement("data", Convert.ToBase64String(a.Data)))
-                    For Each kv In a.Props
-                        ax.Add(ValueXml("prop", kv.Key, kv.Value))
-                    Next
-                    x.Add(ax)
+                    x.Add(New XElement("attachment", New XAttribute("filename", a.FileName), New XAttribute("displayname", a.DisplayName),
+                                       New XAttribute("method", a.Method), New XElement("data", Convert.ToBase64String(a.Data)), PropsXml(a.Props)))
                 Next
                 For Each u In UserProperties
                     Dim ux = ValueXml("userprop", u.Type, u.Value)
@@ -618,25 +651,19 @@ Namespace OutlookStandIn
             If x.@account IsNot Nothing Then
                 it.AccountRef = p.Accounts.FirstOrDefault(Function(a) a.Name = x.@account AndAlso a.SmtpAddress = x.@accountAddress)
             End If
-            For Each px In x.Elements("prop")
-                it.Props(CInt(px.@tag)) = ValueOf(px)
-            Next
+            ReadProps(x, it.Props)
             it.Sender = AddressData.FromXml(p, x.Element("sender"))
             For Each pair In {("to", it.Recipients), ("replyto", it.ReplyRecipients)}
                 For Each rx In x.Elements(pair.Item1)
                     Dim r As New RecipientData With {.Name = rx.@name, .Type = CInt(rx.@type), .Entry = AddressData.FromXml(p, rx.Element("entry"))}
-                    For Each px In rx.Elements("prop")
-                        r.Props(CInt(px.@tag)) = ValueOf(px)
-                    Next
+                    ReadProps(rx, r.Props)
                     pair.Item2.Add(r)
                 Next
             Next
             For Each ax In x.Elements("attachment")
                 Dim a As New AttachmentData With {.FileName = ax.@filename, .DisplayName = ax.@displayname, .Method = CInt(ax.@method),
                                                   .Data = Convert.FromBase64String(ax.Element("data").Value)}
-                For Each px In ax.Elements("prop")
-                    a.Props(CInt(px.@tag)) = ValueOf(px)
-                Next
+                ReadProps(ax, a.Props)
                 it.Attachments.Add(a)
             Next
             For Each ux In x.Elements("userprop")
@@ -646,6 +673,17 @@ Namespace OutlookStandIn
             it.Saved = True
             Return it
         End Function
+
+        ''' <summary>A property bag as &lt;prop&gt; elements.</summary>
+        Private Shared Function PropsXml(props As Dictionary(Of Integer, Object)) As List(Of XElement)
+            Return props.Select(Function(kv) ValueXml("prop", kv.Key, kv.Value)).ToList()
+        End Function
+
+        Private Shared Sub ReadProps(x As XElement, props As Dictionary(Of Integer, Object))
+            For Each px In x.Elements("prop")
+                props(CInt(px.@tag)) = ValueOf(px)
+            Next
+        End Sub
 
         Private Shared Function ValueXml(name As String, tag As Integer, v As Object) As XElement
             Dim t As String, s As String

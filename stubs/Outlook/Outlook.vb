@@ -1,8 +1,8 @@
 ' Stand-in for Outlook's object model (Microsoft.Office.Interop.Outlook), not the real interop: only the
 ' types, members and enum values the add-in uses (enum numbers are Outlook's), over the in-memory profile
 ' of OutlookStandIn. Application, NameSpace, Explorer, Inspectors, folders, stores and accounts are here;
-' MailItem and its parts are in OutlookItem.vb. Members marked "stand-in" are for the host and tests.
-Imports System.Collections
+' MailItem and its parts are in OutlookItem.vb, the bases shared with Redemption's objects (the collections'
+' ViewList among them) in Views.vb. Members marked "stand-in" are for the host and tests.
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Runtime.InteropServices
@@ -86,29 +86,6 @@ Namespace Microsoft.Office.Interop.Outlook
         olEas = 4
         olOtherAccount = 5
     End Enum
-
-    ''' <summary>Stand-in base of the collections below: Count, 1-based items, For Each over a snapshot.</summary>
-    Public MustInherit Class OutlookList(Of T)
-        Implements IEnumerable
-        Protected MustOverride Function Snapshot() As List(Of T)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Snapshot().Count
-            End Get
-        End Property
-
-        Protected Function At(index As Object) As T
-            Dim l = Snapshot()
-            Dim i = CInt(index)
-            If i < 1 OrElse i > l.Count Then Throw New COMException("Array index out of bounds.", &H80020008)
-            Return l(i - 1)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Snapshot().GetEnumerator()
-        End Function
-    End Class
 
     Public Class Application
         Public Event ItemSend(Item As Object, ByRef Cancel As Boolean)
@@ -242,7 +219,7 @@ Namespace Microsoft.Office.Interop.Outlook
             Get
                 Dim a = P.DefaultAccount
                 If P.Offline OrElse a Is Nothing Then Throw New COMException("The operation failed because of a registry or installation problem (offline).", &H80040111)
-                Return New Recipient(Nothing, New RecipientData With {.Name = a.User.Name, .Entry = a.User})
+                Return New Recipient(Nothing, Nothing, New RecipientData With {.Name = a.User.Name, .Entry = a.User})
             End Get
         End Property
 
@@ -265,27 +242,19 @@ Namespace Microsoft.Office.Interop.Outlook
         End Property
 
         Public Function GetItemFromID(EntryIDItem As String, Optional EntryIDStore As Object = Nothing) As Object
-            Dim it = P.FindItem(EntryIDItem)
-            If it Is Nothing Then Throw Profile.NotFound("item " & EntryIDItem)
-            Return it.View
+            Return Profile.Found(P.FindItem(EntryIDItem), "item " & EntryIDItem).View
         End Function
 
         Public Function GetFolderFromID(EntryIDFolder As String, Optional EntryIDStore As Object = Nothing) As MAPIFolder
-            Dim f = P.FindFolderById(EntryIDFolder)
-            If f Is Nothing Then Throw Profile.NotFound("folder " & EntryIDFolder)
-            Return New Folder(f)
+            Return New Folder(Profile.Found(P.FindFolderById(EntryIDFolder), "folder " & EntryIDFolder))
         End Function
 
         Public Function GetStoreFromID(ID As String) As Store
-            Dim s = P.FindStore(ID)
-            If s Is Nothing Then Throw Profile.NotFound("store " & ID)
-            Return New Store(s)
+            Return New Store(Profile.Found(P.FindStore(ID), "store " & ID))
         End Function
 
         Public Function GetAddressEntryFromID(ID As String) As AddressEntry
-            Dim e = P.FindAddress(ID)
-            If e Is Nothing Then Throw Profile.NotFound("address entry " & ID)
-            Return New AddressEntry(e)
+            Return New AddressEntry(Profile.Found(P.FindAddress(ID), "address entry " & ID))
         End Function
 
         Public Function GetDefaultFolder(FolderType As OlDefaultFolders) As MAPIFolder
@@ -318,7 +287,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly Property Selection As Selection
             Get
                 SyncLock App.Profile.Sync
-                    Return New Selection(New List(Of Object)(Shown))
+                    Return New Selection(App.Profile, New List(Of Object)(Shown))
                 End SyncLock
             End Get
         End Property
@@ -376,22 +345,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Inherits OutlookList(Of Object)
-        Private ReadOnly Items As List(Of Object)
+        Inherits ViewList(Of Object)
 
-        Friend Sub New(items As List(Of Object))
-            Me.Items = items
+        Friend Sub New(p As Profile, items As List(Of Object))
+            MyBase.New(p, Function() items)
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of Object)
-            Return Items
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Object
-            Get
-                Return At(Index)
-            End Get
-        End Property
     End Class
 
     Public Class Inspector
@@ -454,26 +412,20 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Inspectors
-        Inherits OutlookList(Of Inspector)
+        Inherits ViewList(Of Inspector)
         Public Event NewInspector(Inspector As Inspector)
         Private ReadOnly App As Application
-        Private ReadOnly Shown As New List(Of Inspector)
+        Private ReadOnly Shown As List(Of Inspector)
 
         Friend Sub New(app As Application)
-            Me.App = app
+            Me.New(app, New List(Of Inspector))
         End Sub
 
-        Protected Overrides Function Snapshot() As List(Of Inspector)
-            SyncLock App.Profile.Sync
-                Return New List(Of Inspector)(Shown)
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Inspector
-            Get
-                Return At(Index)
-            End Get
-        End Property
+        Private Sub New(app As Application, shown As List(Of Inspector))
+            MyBase.New(app.Profile, Function() shown)
+            Me.App = app
+            Me.Shown = shown
+        End Sub
 
         Public Function Add(Item As Object) As Inspector
             Return CType(Item, MailItem).GetInspector
@@ -513,11 +465,10 @@ Namespace Microsoft.Office.Interop.Outlook
 
     ''' <summary>A folder (Outlook's MAPIFolder; every folder object is also a Folder).</summary>
     Public Class MAPIFolder
-        ''' <summary>Stand-in: the folder in the profile.</summary>
-        Public ReadOnly Property Data As FolderData
+        Inherits DataView(Of FolderData)
 
         Friend Sub New(data As FolderData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property [Class] As OlObjectClass = OlObjectClass.olFolder
@@ -589,30 +540,14 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Folders
-        Inherits OutlookList(Of MAPIFolder)
+        Inherits ViewList(Of MAPIFolder)
         Private ReadOnly Data As FolderData
 
+        ''' <summary>Item by number or by name (a missing name fails, as in Outlook).</summary>
         Friend Sub New(data As FolderData)
+            MyBase.New(data.Store.Profile, Function() data.Folders.Select(Function(f) CType(New Folder(f), MAPIFolder)), Function(f) f.Name, "folder")
             Me.Data = data
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of MAPIFolder)
-            SyncLock Data.Store.Profile.Sync
-                Return Data.Folders.Select(Function(f) CType(New Folder(f), MAPIFolder)).ToList()
-            End SyncLock
-        End Function
-
-        ''' <summary>By number or by name (a missing name fails, as in Outlook).</summary>
-        Default Public ReadOnly Property Item(Index As Object) As MAPIFolder
-            Get
-                If TypeOf Index Is String Then
-                    Dim f = Snapshot().FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If f Is Nothing Then Throw Profile.NotFound("folder " & CStr(Index))
-                    Return f
-                End If
-                Return At(Index)
-            End Get
-        End Property
 
         Public Function Add(Name As String, Optional Type As Object = Nothing) As MAPIFolder
             Return New Folder(Data.AddFolder(Name))
@@ -620,30 +555,18 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Items
-        Inherits OutlookList(Of Object)
-        Private ReadOnly Data As FolderData
+        Inherits ViewList(Of Object)
 
         Friend Sub New(data As FolderData)
-            Me.Data = data
+            MyBase.New(data.Store.Profile, Function() data.Items.Select(Function(i) CObj(i.View)))
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of Object)
-            Return Data.Snapshot().Select(Function(i) CObj(i.View)).ToList()
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Object
-            Get
-                Return At(Index)
-            End Get
-        End Property
     End Class
 
     Public Class Store
-        ''' <summary>Stand-in: the store in the profile.</summary>
-        Public ReadOnly Property Data As StoreData
+        Inherits DataView(Of StoreData)
 
         Friend Sub New(data As StoreData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property DisplayName As String
@@ -668,9 +591,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly Property PropertyAccessor As PropertyAccessor
             Get
                 Dim d = Data
-                Return New PropertyAccessor(d.Profile, Function(t) Bag(d.Props, t), Sub(t, v)
-                                                                                        If v Is Nothing Then d.Props.Remove(t) Else d.Props(t) = v
-                                                                                    End Sub)
+                Return New PropertyAccessor(d.Profile, Function(t) Bag(d.Props, t), Sub(t, v) SetBag(d.Props, t, v))
             End Get
         End Property
 
@@ -684,37 +605,28 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Stores
-        Inherits OutlookList(Of Store)
+        Inherits ViewList(Of Store)
         Private ReadOnly P As Profile
 
         Friend Sub New(p As Profile)
+            MyBase.New(p, Function() p.Stores.Select(Function(s) New Store(s)))
             Me.P = p
         End Sub
 
-        Protected Overrides Function Snapshot() As List(Of Store)
-            SyncLock P.Sync
-                Return P.Stores.Select(Function(s) New Store(s)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Store
+        ''' <summary>By number, or by its account's name or address or the store's name or entry id.</summary>
+        Default Public Overrides ReadOnly Property Item(Index As Object) As Store
             Get
-                If TypeOf Index Is String Then
-                    Dim s = P.FindStore(CStr(Index))
-                    If s Is Nothing Then Throw Profile.NotFound("store " & CStr(Index))
-                    Return New Store(s)
-                End If
+                If TypeOf Index Is String Then Return New Store(Profile.Found(P.FindStore(CStr(Index)), "store " & CStr(Index)))
                 Return At(Index)
             End Get
         End Property
     End Class
 
     Public Class Account
-        ''' <summary>Stand-in: the account in the profile.</summary>
-        Public ReadOnly Property Data As AccountData
+        Inherits DataView(Of AccountData)
 
         Friend Sub New(data As AccountData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property DisplayName As String
@@ -755,34 +667,17 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public ReadOnly Property CurrentUser As Recipient
             Get
-                Return New Recipient(Nothing, New RecipientData With {.Name = Data.User.Name, .Entry = Data.User})
+                Return New Recipient(Nothing, Nothing, New RecipientData With {.Name = Data.User.Name, .Entry = Data.User})
             End Get
         End Property
     End Class
 
     Public Class Accounts
-        Inherits OutlookList(Of Account)
-        Private ReadOnly P As Profile
+        Inherits ViewList(Of Account)
 
+        ''' <summary>Item by number or by name (a missing name fails).</summary>
         Friend Sub New(p As Profile)
-            Me.P = p
+            MyBase.New(p, Function() p.Accounts.Select(Function(a) New Account(a)), Function(a) a.DisplayName, "account")
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of Account)
-            SyncLock P.Sync
-                Return P.Accounts.Select(Function(a) New Account(a)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Account
-            Get
-                If TypeOf Index Is String Then
-                    Dim a = Snapshot().FirstOrDefault(Function(x) String.Equals(x.DisplayName, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If a Is Nothing Then Throw Profile.NotFound("account " & CStr(Index))
-                    Return a
-                End If
-                Return At(Index)
-            End Get
-        End Property
     End Class
 End Namespace

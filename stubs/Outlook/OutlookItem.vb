@@ -1,6 +1,7 @@
 ' Stand-in for Outlook's object model (Microsoft.Office.Interop.Outlook), not the real interop: MailItem and
 ' its recipients, address entries, attachments, user properties and PropertyAccessor, over the stored items
-' of OutlookStandIn (Item.vb). Redemption's RDOMail shows the same stored item.
+' of OutlookStandIn (Item.vb). Redemption's RDOMail shows the same stored item; what both show alike is in
+' OutlookStandIn.ItemView (Views.vb).
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
@@ -11,21 +12,13 @@ Namespace Microsoft.Office.Interop.Outlook
 
     ''' <summary>A mail item. There is one MailItem per stored item, so events hooked on it are raised by the host.</summary>
     Public Class MailItem
+        Inherits ItemView
         Public Event BeforeAttachmentOpen(Attachment As Attachment, ByRef Cancel As Boolean)
-
-        ''' <summary>Stand-in: the stored item.</summary>
-        Public ReadOnly Property Data As ItemData
         Private InspectorObject As Inspector
 
         Friend Sub New(data As ItemData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
-
-        Private ReadOnly Property P As Profile
-            Get
-                Return Data.Profile
-            End Get
-        End Property
 
         Public ReadOnly Property Application As Application
             Get
@@ -50,49 +43,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 If c.StartsWith("IPM.StickyNote", StringComparison.OrdinalIgnoreCase) Then Return OlObjectClass.olNote
                 Return OlObjectClass.olMail
             End Get
-        End Property
-
-        Public Property MessageClass As String
-            Get
-                Return Data.MessageClass
-            End Get
-            Set(value As String)
-                Data.MessageClass = value
-            End Set
-        End Property
-
-        ''' <summary>Nothing until the item is saved.</summary>
-        Public ReadOnly Property EntryID As String
-            Get
-                Return Data.EntryID
-            End Get
-        End Property
-
-        Public Property Subject As String
-            Get
-                Return Data.Subject
-            End Get
-            Set(value As String)
-                Data.Subject = value
-            End Set
-        End Property
-
-        Public Property Body As String
-            Get
-                Return Data.Body
-            End Get
-            Set(value As String)
-                Data.Body = value
-            End Set
-        End Property
-
-        Public Property HTMLBody As String
-            Get
-                Return Data.HTMLBody
-            End Get
-            Set(value As String)
-                Data.HTMLBody = value
-            End Set
         End Property
 
         Public Property [To] As String
@@ -146,31 +96,12 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Property Categories As String
-            Get
-                Return Data.Categories
-            End Get
-            Set(value As String)
-                Data.Categories = value
-                Data.Saved = False
-            End Set
-        End Property
-
         Public Property Sensitivity As OlSensitivity
             Get
                 Return CType(Data.Sensitivity, OlSensitivity)
             End Get
             Set(value As OlSensitivity)
                 Data.Sensitivity = value
-            End Set
-        End Property
-
-        Public Property UnRead As Boolean
-            Get
-                Return Data.UnRead
-            End Get
-            Set(value As Boolean)
-                Data.UnRead = value
             End Set
         End Property
 
@@ -186,21 +117,9 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return Data.CreationTime
-            End Get
-        End Property
-
         Public ReadOnly Property Saved As Boolean
             Get
                 Return Data.Saved
-            End Get
-        End Property
-
-        Public ReadOnly Property Sent As Boolean
-            Get
-                Return Data.Sent
             End Get
         End Property
 
@@ -233,18 +152,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        Public ReadOnly Property SenderName As String
-            Get
-                Return CStr(If(Data.GetProp(PR_SENDER_NAME), ""))
-            End Get
-        End Property
-
-        Public ReadOnly Property SenderEmailAddress As String
-            Get
-                Return CStr(If(Data.GetProp(PR_SENDER_EMAIL_ADDRESS), ""))
-            End Get
-        End Property
-
         ''' <summary>The account chosen to send with, or Nothing (then the store's account sends).</summary>
         Public Property SendUsingAccount As Account
             Get
@@ -259,7 +166,7 @@ Namespace Microsoft.Office.Interop.Outlook
         ''' <summary>The folder the item is in (for a new item: the folder Save will put it in).</summary>
         Public ReadOnly Property Parent As Object
             Get
-                Dim f = If(Data.Folder, Data.HomeFolder)
+                Dim f = Data.Location
                 Return If(f Is Nothing, Nothing, New Folder(f))
             End Get
         End Property
@@ -289,10 +196,6 @@ Namespace Microsoft.Office.Interop.Outlook
             GetInspector.Close(SaveMode)
         End Sub
 
-        Public Sub Save()
-            Data.Save()
-        End Sub
-
         ''' <summary>Writes the item to a file: the stand-in's own .msg format (read back by RDOSession.GetMessageFromMsgFile
         ''' and Application.CreateItemFromTemplate), or the text or HTML body for olTXT and olHTML.</summary>
         Public Sub SaveAs(Path As String, Optional Type As Object = Nothing)
@@ -309,12 +212,8 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Sub Send()
             If P.Application IsNot Nothing AndAlso P.Application.RaiseItemSend(Me) Then Return
             If Data.Deleted Then Return
-            SyncLock P.Sync
-                If Data.Recipients.Count = 0 Then Throw New COMException("There must be at least one name or contact group in the To, Cc, or Bcc box.", &H80004005)
-                For Each r In Data.Recipients
-                    If Not r.Resolve(P) Then Throw New COMException("Outlook does not recognize one or more names.", &H80004005)
-                Next
-            End SyncLock
+            RequireRecipients(&H80004005, "There must be at least one name or contact group in the To, Cc, or Bcc box.",
+                              Function(r) "Outlook does not recognize one or more names.")
             If InspectorObject IsNot Nothing AndAlso InspectorObject.IsOpen Then P.Application.Inspectors.Close(InspectorObject)
             P.Deliver(Data)
         End Sub
@@ -330,8 +229,7 @@ Namespace Microsoft.Office.Interop.Outlook
             If Data.Folder Is bin Then
                 Data.Remove()
             Else
-                Data.MoveTo(bin)
-                P.Say("moved to " & bin.Path & ": """ & Data.Subject & """")
+                MoveInto(bin)
             End If
         End Sub
 
@@ -339,7 +237,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Function Copy() As Object
             Return P.Change(Function()
                                 Dim c = Data.Clone()
-                                Dim f = If(Data.Folder, Data.HomeFolder)
+                                Dim f = Data.Location
                                 f.Add(c)
                                 c.Saved = True
                                 P.Say("copied in " & f.Path & ": """ & c.Subject & """")
@@ -349,9 +247,11 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>Moves the item and returns it (it has a new entry id there).</summary>
         Public Function Move(DestFldr As MAPIFolder) As Object
+            Dim explorer = Data.Profile.Application?.ActiveExplorer()
+            Dim inline As MailItem = If(explorer Is Nothing, Nothing, TryCast(explorer.ActiveInlineResponse, MailItem))
+            If inline IsNot Nothing AndAlso inline.Data Is Data Then Throw New COMException("An item shown as an inline response cannot be moved.")
             If Data.Folder Is Nothing Then Data.Save()
-            Data.MoveTo(DestFldr.Data)
-            P.Say("moved to " & DestFldr.Data.Path & ": """ & Data.Subject & """")
+            MoveInto(DestFldr.Data)
             Return Me
         End Function
 
@@ -372,8 +272,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Private Function Respond(prefix As String, all As Boolean, forward As Boolean) As MailItem
             SyncLock P.Sync
                 Dim d = Data
-                Dim f = If(d.Folder, d.HomeFolder)
-                Dim st = If(f IsNot Nothing, f.Store, P.DefaultStore)
+                Dim st = If(d.Location IsNot Nothing, d.Location.Store, P.DefaultStore)
                 Dim r As New ItemData(P)
                 r.Subject = If(d.Subject.StartsWith(prefix, StringComparison.OrdinalIgnoreCase), d.Subject, prefix & d.Subject)
                 Dim header = "-----Original Message-----" & vbCrLf & "From: " & If(d.Sender Is Nothing, "", d.Sender.Name) & vbCrLf &
@@ -417,111 +316,37 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Recipients
-        Inherits OutlookList(Of Recipient)
-        Private ReadOnly Mail As ItemData
-        Private ReadOnly List As List(Of RecipientData)
+        Inherits RecipientList(Of Recipient)
 
+        ''' <summary>Item by number or by name (a missing name fails).</summary>
         Friend Sub New(item As ItemData, list As List(Of RecipientData))
-            Mail = item
-            Me.List = list
-        End Sub
-
-        Protected Overrides Function Snapshot() As List(Of Recipient)
-            SyncLock Mail.Profile.Sync
-                Return List.Select(Function(r) New Recipient(Me, r)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Recipient
-            Get
-                If TypeOf Index Is String Then
-                    Dim r = Snapshot().FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If r Is Nothing Then Throw Profile.NotFound("recipient " & CStr(Index))
-                    Return r
-                End If
-                Return At(Index)
-            End Get
-        End Property
-
-        ''' <summary>Adds a To recipient, resolved at once where the profile knows it or it is an address.</summary>
-        Public Function Add(Name As String) As Recipient
-            Dim r = RecipientData.Make(Mail.Profile, Name, 1)
-            SyncLock Mail.Profile.Sync
-                List.Add(r)
-                Mail.Saved = False
-            End SyncLock
-            Return New Recipient(Me, r)
-        End Function
-
-        Public Sub Remove(Index As Integer)
-            SyncLock Mail.Profile.Sync
-                List.RemoveAt(Index - 1)
-                Mail.Saved = False
-            End SyncLock
+            MyBase.New(item, list, Function(r) New Recipient(item, list, r), Function(r) r.Name, "recipient")
         End Sub
 
         Public Function ResolveAll() As Boolean
-            SyncLock Mail.Profile.Sync
-                Dim ok = True
-                For Each r In List
-                    ok = r.Resolve(Mail.Profile) AndAlso ok
-                Next
-                Return ok
-            End SyncLock
+            Return ResolveEach()
         End Function
 
         Friend Sub SetType(type As Integer, names As String)
-            SyncLock Mail.Profile.Sync
-                List.RemoveAll(Function(r) r.Type = type)
-                For Each n In Profile.SplitNames(names)
-                    List.Add(RecipientData.Make(Mail.Profile, n, type))
-                Next
-                Mail.Saved = False
-            End SyncLock
-        End Sub
-
-        Friend Sub Drop(r As RecipientData)
-            SyncLock Mail.Profile.Sync
-                List.Remove(r)
-                Mail.Saved = False
-            End SyncLock
+            Mail.Edit(Sub()
+                          List.RemoveAll(Function(r) r.Type = type)
+                          For Each n In Profile.SplitNames(names)
+                              List.Add(RecipientData.Make(Mail.Profile, n, type))
+                          Next
+                      End Sub)
         End Sub
     End Class
 
     Public Class Recipient
-        ''' <summary>Stand-in: the stored recipient.</summary>
-        Public ReadOnly Property Data As RecipientData
-        Private ReadOnly List As Recipients
+        Inherits RecipientView
 
-        Friend Sub New(list As Recipients, data As RecipientData)
-            Me.List = list
-            Me.Data = data
+        Friend Sub New(mail As ItemData, list As List(Of RecipientData), data As RecipientData)
+            MyBase.New(mail, list, data)
         End Sub
 
         Public ReadOnly Property Name As String
             Get
                 Return Data.Name
-            End Get
-        End Property
-
-        Public ReadOnly Property Address As String
-            Get
-                Return Data.Address
-            End Get
-        End Property
-
-        Public Property Type As Integer
-            Get
-                Return Data.Type
-            End Get
-            Set(value As Integer)
-                Data.Type = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Resolved As Boolean
-            Get
-                Return Data.Resolved
             End Get
         End Property
 
@@ -536,26 +361,19 @@ Namespace Microsoft.Office.Interop.Outlook
             Return Data.Resolve(Profile.Current)
         End Function
 
-        Public Sub Delete()
-            If List IsNot Nothing Then List.Drop(Data)
-        End Sub
-
         Public ReadOnly Property PropertyAccessor As PropertyAccessor
             Get
                 Dim d = Data
-                Return New PropertyAccessor(Profile.Current, Function(t) d.GetProp(t), Sub(t, v)
-                                                                                           If v Is Nothing Then d.Props.Remove(t) Else d.Props(t) = v
-                                                                                       End Sub)
+                Return New PropertyAccessor(Profile.Current, Function(t) d.GetProp(t), Sub(t, v) SetBag(d.Props, t, v))
             End Get
         End Property
     End Class
 
     Public Class AddressEntry
-        ''' <summary>Stand-in: the stored address entry.</summary>
-        Public ReadOnly Property Data As AddressData
+        Inherits DataView(Of AddressData)
 
         Friend Sub New(data As AddressData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property Name As String
@@ -584,73 +402,29 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Inherits OutlookList(Of Attachment)
-        Private ReadOnly Mail As MailItem
+        Inherits AttachmentList(Of Attachment)
 
         Friend Sub New(mail As MailItem)
-            Me.Mail = mail
+            MyBase.New(mail.Data, Function(a) New Attachment(mail, a))
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of Attachment)
-            SyncLock Mail.Data.Profile.Sync
-                Return Mail.Data.Attachments.Select(Function(a) New Attachment(Mail, a)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Attachment
-            Get
-                Return At(Index)
-            End Get
-        End Property
 
         ''' <summary>Attaches a file (path), bytes, or another item (as .msg).</summary>
         Public Function Add(Source As Object, Optional Type As Object = Nothing, Optional Position As Object = Nothing, Optional DisplayName As Object = Nothing) As Attachment
-            Dim a = MakeAttachment(Source)
-            If DisplayName IsNot Nothing Then a.DisplayName = CStr(DisplayName)
-            SyncLock Mail.Data.Profile.Sync
-                Mail.Data.Attachments.Add(a)
-                Mail.Data.Saved = False
-            End SyncLock
-            Return New Attachment(Mail, a)
+            Return Attach(Source, DisplayName)
         End Function
 
         Public Sub Remove(Index As Integer)
             Item(Index).Delete()
         End Sub
-
-        ''' <summary>Stand-in: an attachment made from a path, bytes or an item, as Outlook and Redemption take them.</summary>
-        Public Shared Function MakeAttachment(source As Object) As AttachmentData
-            Dim a As New AttachmentData
-            If TypeOf source Is Byte() Then
-                a.Data = CType(source, Byte())
-                a.FileName = "attachment"
-            ElseIf TypeOf source Is String Then
-                Dim path = CStr(source)
-                a.Data = File.ReadAllBytes(path)
-                a.FileName = path.Substring(Math.Max(path.LastIndexOf("/"c), path.LastIndexOf("\"c)) + 1)
-            Else
-                Dim it = If(TryCast(source, MailItem)?.Data, TryCast(source, Redemption.RDOMail)?.Data)
-                If it Is Nothing Then Throw New ArgumentException("Cannot attach " & source.GetType().Name)
-                Dim tmp = IO.Path.GetTempFileName()
-                it.WriteMsg(tmp)
-                a.Data = File.ReadAllBytes(tmp)
-                File.Delete(tmp)
-                a.FileName = it.Subject & ".msg"
-                a.Method = 5
-            End If
-            a.DisplayName = a.FileName
-            Return a
-        End Function
     End Class
 
     Public Class Attachment
-        ''' <summary>Stand-in: the stored attachment.</summary>
-        Public ReadOnly Property Data As AttachmentData
+        Inherits AttachmentView
         Private ReadOnly Mail As MailItem
 
         Friend Sub New(mail As MailItem, data As AttachmentData)
+            MyBase.New(data)
             Me.Mail = mail
-            Me.Data = data
         End Sub
 
         Public ReadOnly Property Parent As Object
@@ -680,27 +454,14 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Data.Data.Length
-            End Get
-        End Property
-
         Public ReadOnly Property Type As OlAttachmentType
             Get
                 Return CType(Data.Method, OlAttachmentType)
             End Get
         End Property
 
-        Public Sub SaveAsFile(Path As String)
-            File.WriteAllBytes(Path, Data.Data)
-        End Sub
-
         Public Sub Delete()
-            SyncLock Mail.Data.Profile.Sync
-                Mail.Data.Attachments.Remove(Data)
-                Mail.Data.Saved = False
-            End SyncLock
+            Mail.Data.Edit(Sub() Mail.Data.Attachments.Remove(Data))
         End Sub
 
         Public ReadOnly Property PropertyAccessor As PropertyAccessor
@@ -712,25 +473,14 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class UserProperties
-        Inherits OutlookList(Of UserProperty)
+        Inherits ViewList(Of UserProperty)
         Private ReadOnly Mail As ItemData
 
+        ''' <summary>Item by number or by name (Nothing when there is none).</summary>
         Friend Sub New(item As ItemData)
+            MyBase.New(item.Profile, Function() item.UserProperties.Select(Function(u) New UserProperty(item, u)), Function(u) u.Name)
             Mail = item
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of UserProperty)
-            SyncLock Mail.Profile.Sync
-                Return Mail.UserProperties.Select(Function(u) New UserProperty(Mail, u)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As UserProperty
-            Get
-                If TypeOf Index Is String Then Return Find(CStr(Index))
-                Return At(Index)
-            End Get
-        End Property
 
         ''' <summary>Adds a user property (an existing one of that name is returned); a Yes/No one starts as False.</summary>
         Public Function Add(Name As String, Type As OlUserPropertyType, Optional AddToFolderFields As Object = Nothing, Optional DisplayFormat As Object = Nothing) As UserProperty
@@ -756,13 +506,12 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class UserProperty
-        ''' <summary>Stand-in: the stored user property.</summary>
-        Public ReadOnly Property Data As UserPropertyData
+        Inherits DataView(Of UserPropertyData)
         Private ReadOnly Item As ItemData
 
         Friend Sub New(item As ItemData, data As UserPropertyData)
+            MyBase.New(data)
             Me.Item = item
-            Me.Data = data
         End Sub
 
         Public ReadOnly Property Name As String
@@ -788,10 +537,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Property
 
         Public Sub Delete()
-            SyncLock Item.Profile.Sync
-                Item.UserProperties.Remove(Data)
-                Item.Saved = False
-            End SyncLock
+            Item.Edit(Sub() Item.UserProperties.Remove(Data))
         End Sub
     End Class
 

@@ -60,6 +60,12 @@ Namespace OutlookStandIn
             Return New COMException("The operation failed. An object could not be found. (" & what & ")", &H8004010F)
         End Function
 
+        ''' <summary>What a lookup found; when it found nothing, fails with NotFound(what).</summary>
+        Friend Shared Function Found(Of T As Class)(value As T, what As String) As T
+            If value Is Nothing Then Throw NotFound(what)
+            Return value
+        End Function
+
 #Region "locking and events"
         ''' <summary>Runs a change under the lock; events it queued are raised once the outermost change is done.</summary>
         Friend Function Change(Of T)(work As Func(Of T)) As T

@@ -1,8 +1,7 @@
 ' Stand-in for Redemption (not the real library): RDOSession, stores, folders, items, accounts and address
 ' entries over the same in-memory profile that the Outlook stand-in shows, with only the members and enum
 ' values the add-in uses (rdoAccountType and TxStoreKind numbers after the first seven are the stand-in's own).
-' RDOMail and the Safe* objects are in RedemptionItem.vb.
-Imports System.Collections
+' RDOMail and the Safe* objects are in RedemptionItem.vb, the bases shared with Outlook's objects in Views.vb.
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Runtime.InteropServices
@@ -60,29 +59,6 @@ Namespace Redemption
         ecClearSigned = 1
         ecOpaqueSignedOrEncrypted = 2
     End Enum
-
-    ''' <summary>Stand-in base of Redemption's collections: Count, 1-based Item, For Each over a snapshot.</summary>
-    Public MustInherit Class RDOList(Of T)
-        Implements IEnumerable
-        Protected MustOverride Function Snapshot() As List(Of T)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Snapshot().Count
-            End Get
-        End Property
-
-        Protected Function At(index As Object) As T
-            Dim l = Snapshot()
-            Dim i = CInt(index)
-            If i < 1 OrElse i > l.Count Then Throw New COMException("Index out of bounds: " & i, &H80020008)
-            Return l(i - 1)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Snapshot().GetEnumerator()
-        End Function
-    End Class
 
     ''' <summary>A Redemption session: bound to Outlook's through MAPIOBJECT (unbound, it uses Profile.Current).</summary>
     Public Class RDOSession
@@ -142,27 +118,19 @@ Namespace Redemption
         End Property
 
         Public Function GetMessageFromID(EntryIDMessage As String, Optional EntryIDStore As Object = Nothing, Optional Flags As Object = Nothing) As RDOMail
-            Dim it = P.FindItem(EntryIDMessage)
-            If it Is Nothing Then Throw Profile.NotFound("message " & EntryIDMessage)
-            Return New RDOMail(it)
+            Return New RDOMail(Profile.Found(P.FindItem(EntryIDMessage), "message " & EntryIDMessage))
         End Function
 
         Public Function GetFolderFromID(EntryIDFolder As String, Optional EntryIDStore As Object = Nothing, Optional Flags As Object = Nothing) As RDOFolder
-            Dim f = P.FindFolderById(EntryIDFolder)
-            If f Is Nothing Then Throw Profile.NotFound("folder " & EntryIDFolder)
-            Return New RDOFolder(f)
+            Return New RDOFolder(Profile.Found(P.FindFolderById(EntryIDFolder), "folder " & EntryIDFolder))
         End Function
 
         Public Function GetStoreFromID(EntryIDStore As String, Optional Flags As Object = Nothing) As RDOStore
-            Dim s = P.FindStore(EntryIDStore)
-            If s Is Nothing Then Throw Profile.NotFound("store " & EntryIDStore)
-            Return RDOStore.Make(s)
+            Return RDOStore.Make(Profile.Found(P.FindStore(EntryIDStore), "store " & EntryIDStore))
         End Function
 
         Public Function GetAddressEntryFromID(EntryID As String, Optional Flags As Object = Nothing) As RDOAddressEntry
-            Dim e = P.FindAddress(EntryID)
-            If e Is Nothing Then Throw Profile.NotFound("address entry " & EntryID)
-            Return New RDOAddressEntry(e)
+            Return New RDOAddressEntry(Profile.Found(P.FindAddress(EntryID), "address entry " & EntryID))
         End Function
 
         Public Function GetDefaultFolder(FolderType As rdoDefaultFolders) As RDOFolder
@@ -193,26 +161,18 @@ Namespace Redemption
     End Class
 
     Public Class RDOStores
-        Inherits RDOList(Of RDOStore)
+        Inherits ViewList(Of RDOStore)
         Private ReadOnly P As Profile
 
         Friend Sub New(p As Profile)
+            MyBase.New(p, Function() p.Stores.Select(Function(s) RDOStore.Make(s)))
             Me.P = p
         End Sub
 
-        Protected Overrides Function Snapshot() As List(Of RDOStore)
-            SyncLock P.Sync
-                Return P.Stores.Select(Function(s) RDOStore.Make(s)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDOStore
+        ''' <summary>By number, or by its account's name or address or the store's name or entry id.</summary>
+        Default Public Overrides ReadOnly Property Item(Index As Object) As RDOStore
             Get
-                If TypeOf Index Is String Then
-                    Dim s = P.FindStore(CStr(Index))
-                    If s Is Nothing Then Throw Profile.NotFound("store " & CStr(Index))
-                    Return RDOStore.Make(s)
-                End If
+                If TypeOf Index Is String Then Return RDOStore.Make(Profile.Found(P.FindStore(CStr(Index)), "store " & CStr(Index)))
                 Return At(Index)
             End Get
         End Property
@@ -232,11 +192,10 @@ Namespace Redemption
 
     ''' <summary>A store (Exchange mailboxes and archives are RDOExchangeMailboxStore).</summary>
     Public Class RDOStore
-        ''' <summary>Stand-in: the store in the profile.</summary>
-        Public ReadOnly Property Data As StoreData
+        Inherits DataView(Of StoreData)
 
         Friend Sub New(data As StoreData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Friend Shared Function Make(s As StoreData) As RDOStore
@@ -334,12 +293,11 @@ Namespace Redemption
     End Interface
 
     Public Class RDOFolder
+        Inherits DataView(Of FolderData)
         Implements IRDOFolder
-        ''' <summary>Stand-in: the folder in the profile.</summary>
-        Public ReadOnly Property Data As FolderData
 
         Friend Sub New(data As FolderData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property Name As String Implements IRDOFolder.Name
@@ -395,26 +353,14 @@ Namespace Redemption
     End Class
 
     Public Class RDOFolders
-        Inherits RDOList(Of RDOFolder)
+        Inherits ViewList(Of RDOFolder)
         Private ReadOnly Data As FolderData
 
+        ''' <summary>Item by number, or by name (Nothing when there is no such folder).</summary>
         Friend Sub New(data As FolderData)
+            MyBase.New(data.Store.Profile, Function() data.Folders.Select(Function(f) New RDOFolder(f)), Function(f) f.Name)
             Me.Data = data
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of RDOFolder)
-            SyncLock Data.Store.Profile.Sync
-                Return Data.Folders.Select(Function(f) New RDOFolder(f)).ToList()
-            End SyncLock
-        End Function
-
-        ''' <summary>By number, or by name (Nothing when there is no such folder).</summary>
-        Default Public ReadOnly Property Item(Index As Object) As RDOFolder
-            Get
-                If TypeOf Index Is String Then Return Snapshot().FirstOrDefault(Function(f) String.Equals(f.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                Return At(Index)
-            End Get
-        End Property
 
         Public Function Add(Name As String, Optional FolderType As Object = Nothing) As RDOFolder
             Return New RDOFolder(Data.AddFolder(Name))
@@ -426,24 +372,15 @@ Namespace Redemption
     End Interface
 
     Public Class RDOItems
-        Inherits RDOList(Of RDOMail)
+        Inherits ViewList(Of RDOMail)
         Implements IRDOItems
         Public Event ItemAdd(Item As Object)
         Private ReadOnly Data As FolderData
 
         Friend Sub New(data As FolderData)
+            MyBase.New(data.Store.Profile, Function() data.Items.Select(Function(i) New RDOMail(i)))
             Me.Data = data
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of RDOMail)
-            Return Data.Snapshot().Select(Function(i) New RDOMail(i)).ToList()
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDOMail
-            Get
-                Return At(Index)
-            End Get
-        End Property
 
         ''' <summary>A new message for this folder (it is in the folder once saved or sent).</summary>
         Public Function Add(Optional Type As Object = Nothing) As RDOMail Implements IRDOItems.Add
@@ -464,11 +401,10 @@ Namespace Redemption
     End Class
 
     Public Class RDOAccount
-        ''' <summary>Stand-in: the account in the profile.</summary>
-        Public ReadOnly Property Data As AccountData
+        Inherits DataView(Of AccountData)
 
         Friend Sub New(data As AccountData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property Name As String
@@ -503,49 +439,27 @@ Namespace Redemption
     End Class
 
     Public Class RDOAccounts
-        Inherits RDOList(Of RDOAccount)
+        Inherits ViewList(Of RDOAccount)
         Private ReadOnly P As Profile
 
+        ''' <summary>Item by number, or by name (Nothing when there is no such account).</summary>
         Friend Sub New(p As Profile)
+            MyBase.New(p, Function() p.Accounts.Select(Function(a) New RDOAccount(a)), Function(a) a.Name)
             Me.P = p
         End Sub
 
-        Protected Overrides Function Snapshot() As List(Of RDOAccount)
-            SyncLock P.Sync
-                Return P.Accounts.Select(Function(a) New RDOAccount(a)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDOAccount
-            Get
-                If TypeOf Index Is String Then Return Snapshot().FirstOrDefault(Function(a) String.Equals(a.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                Return At(Index)
-            End Get
-        End Property
-
         ''' <summary>The accounts in their order (the first is the default for mail).</summary>
         Public Function GetOrder(AccountCategory As rdoAccountCategory) As RDOAccountOrderList
-            Return New RDOAccountOrderList(Snapshot())
+            Return New RDOAccountOrderList(P, Snapshot())
         End Function
     End Class
 
     Public Class RDOAccountOrderList
-        Inherits RDOList(Of RDOAccount)
-        Private ReadOnly List As List(Of RDOAccount)
+        Inherits ViewList(Of RDOAccount)
 
-        Friend Sub New(list As List(Of RDOAccount))
-            Me.List = list
+        Friend Sub New(p As Profile, list As List(Of RDOAccount))
+            MyBase.New(p, Function() list)
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of RDOAccount)
-            Return List
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDOAccount
-            Get
-                Return At(Index)
-            End Get
-        End Property
     End Class
 
     Public Interface IRDOAddressEntry
@@ -557,12 +471,11 @@ Namespace Redemption
 
     ''' <summary>An address entry: a user, contact, one-off address or distribution list (Members).</summary>
     Public Class RDOAddressEntry
+        Inherits DataView(Of AddressData)
         Implements IRDOAddressEntry
-        ''' <summary>Stand-in: the stored address entry.</summary>
-        Public ReadOnly Property Data As AddressData
 
         Friend Sub New(data As AddressData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property Name As String Implements IRDOAddressEntry.Name
@@ -610,21 +523,10 @@ Namespace Redemption
     End Class
 
     Public Class RDOAddressEntries
-        Inherits RDOList(Of RDOAddressEntry)
-        Private ReadOnly List As List(Of AddressData)
+        Inherits ViewList(Of RDOAddressEntry)
 
         Friend Sub New(list As List(Of AddressData))
-            Me.List = list
+            MyBase.New(Nothing, Function() list.Select(Function(e) New RDOAddressEntry(e)))
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of RDOAddressEntry)
-            Return List.Select(Function(e) New RDOAddressEntry(e)).ToList()
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDOAddressEntry
-            Get
-                Return At(Index)
-            End Get
-        End Property
     End Class
 End Namespace

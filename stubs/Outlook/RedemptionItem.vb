@@ -2,7 +2,6 @@
 ' MailItem shows), its recipients and attachments, RDOEncryptedMessage, and the Safe* objects and MAPIUtils
 ' that work on Outlook's items.
 Imports System.Collections.Generic
-Imports System.IO
 Imports System.Linq
 Imports System.Runtime.InteropServices
 Imports OutlookStandIn
@@ -14,21 +13,15 @@ Namespace Redemption
         Property Fields(PropTag As Object) As Object
     End Interface
 
-    ''' <summary>A message; Data is the same stored item that Outlook's MailItem (Data.View) shows.</summary>
+    ''' <summary>A message; Data is the same stored item that Outlook's MailItem (Data.View) shows; what both show alike
+    ''' is in OutlookStandIn.ItemView.</summary>
     Public Class RDOMail
+        Inherits ItemView
         Implements IRDOMail
-        ''' <summary>Stand-in: the stored item.</summary>
-        Public ReadOnly Property Data As ItemData
 
         Public Sub New(data As ItemData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
-
-        Private ReadOnly Property P As Profile
-            Get
-                Return Data.Profile
-            End Get
-        End Property
 
         ''' <summary>A MAPI property by tag (or DASL name); Nothing when absent.</summary>
         Public Property Fields(PropTag As Object) As Object Implements IRDOMail.Fields
@@ -37,48 +30,6 @@ Namespace Redemption
             End Get
             Set(value As Object)
                 Data.SetProp(PropTag, value)
-            End Set
-        End Property
-
-        Public Property MessageClass As String
-            Get
-                Return Data.MessageClass
-            End Get
-            Set(value As String)
-                Data.MessageClass = value
-            End Set
-        End Property
-
-        Public ReadOnly Property EntryID As String
-            Get
-                Return Data.EntryID
-            End Get
-        End Property
-
-        Public Property Subject As String
-            Get
-                Return Data.Subject
-            End Get
-            Set(value As String)
-                Data.Subject = value
-            End Set
-        End Property
-
-        Public Property Body As String
-            Get
-                Return Data.Body
-            End Get
-            Set(value As String)
-                Data.Body = value
-            End Set
-        End Property
-
-        Public Property HTMLBody As String
-            Get
-                Return Data.HTMLBody
-            End Get
-            Set(value As String)
-                Data.HTMLBody = value
             End Set
         End Property
 
@@ -129,10 +80,7 @@ Namespace Redemption
         Public Property Account As RDOAccount
             Get
                 Dim a = Data.AccountRef
-                If a Is Nothing Then
-                    Dim f = If(Data.Folder, Data.HomeFolder)
-                    If f IsNot Nothing Then a = f.Store.Account
-                End If
+                If a Is Nothing AndAlso Data.Location IsNot Nothing Then a = Data.Location.Store.Account
                 Return If(a Is Nothing, Nothing, New RDOAccount(a))
             End Get
             Set(value As RDOAccount)
@@ -149,18 +97,6 @@ Namespace Redemption
                 Data.Sender = If(value Is Nothing, Nothing, value.Data)
                 Data.Saved = False
             End Set
-        End Property
-
-        Public ReadOnly Property SenderName As String
-            Get
-                Return CStr(If(Data.GetProp(PR_SENDER_NAME), ""))
-            End Get
-        End Property
-
-        Public ReadOnly Property SenderEmailAddress As String
-            Get
-                Return CStr(If(Data.GetProp(PR_SENDER_EMAIL_ADDRESS), ""))
-            End Get
         End Property
 
         Public Property SentOnBehalfOfName As String
@@ -207,12 +143,6 @@ Namespace Redemption
             Set(value As Date)
                 Data.SentOn = value
             End Set
-        End Property
-
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return Data.CreationTime
-            End Get
         End Property
 
         Public Property ConversationTopic As String
@@ -266,16 +196,6 @@ Namespace Redemption
             End Set
         End Property
 
-        Public Property Categories As String
-            Get
-                Return Data.Categories
-            End Get
-            Set(value As String)
-                Data.Categories = If(value, "")
-                Data.Saved = False
-            End Set
-        End Property
-
         Public Property Sensitivity As Integer
             Get
                 Return Data.Sensitivity
@@ -285,41 +205,17 @@ Namespace Redemption
             End Set
         End Property
 
-        Public Property UnRead As Boolean
-            Get
-                Return Data.UnRead
-            End Get
-            Set(value As Boolean)
-                Data.UnRead = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Sent As Boolean
-            Get
-                Return Data.Sent
-            End Get
-        End Property
-
         Public ReadOnly Property Parent As RDOFolder
             Get
-                Dim f = If(Data.Folder, Data.HomeFolder)
+                Dim f = Data.Location
                 Return If(f Is Nothing, Nothing, New RDOFolder(f))
             End Get
         End Property
 
-        Public Sub Save()
-            Data.Save()
-        End Sub
-
         ''' <summary>Sends: from a POP3 or PST account the message waits in the Outbox until a send/receive (or Outlook's Send on
         ''' it); from any other account it goes now, as Outlook's Send does, without raising ItemSend.</summary>
         Public Sub Send()
-            SyncLock P.Sync
-                If Data.Recipients.Count = 0 Then Throw New COMException("The message has no recipients.", &H80040607)
-                For Each r In Data.Recipients
-                    If Not r.Resolve(P) Then Throw New COMException("Unresolved recipient: " & r.Name, &H80040607)
-                Next
-            End SyncLock
+            RequireRecipients(&H80040607, "The message has no recipients.", Function(r) "Unresolved recipient: " & r.Name)
             Dim acc = Data.SendingAccount()
             If acc IsNot Nothing AndAlso acc.QueuesInOutbox Then
                 P.Change(Sub()
@@ -340,8 +236,7 @@ Namespace Redemption
         End Sub
 
         Public Function Move(DestFolder As RDOFolder) As RDOMail
-            Data.MoveTo(DestFolder.Data)
-            P.Say("moved to " & DestFolder.Data.Path & ": """ & Data.Subject & """")
+            MoveInto(DestFolder.Data)
             Return Me
         End Function
 
@@ -388,89 +283,37 @@ Namespace Redemption
     End Interface
 
     Public Class RDORecipients
-        Inherits RDOList(Of RDORecipient)
+        Inherits RecipientList(Of RDORecipient)
         Implements IRDORecipients
-        Private ReadOnly Mail As ItemData
-        Private ReadOnly List As List(Of RecipientData)
 
         Friend Sub New(mail As ItemData, list As List(Of RecipientData))
-            Me.Mail = mail
-            Me.List = list
-        End Sub
-
-        Protected Overrides Function Snapshot() As List(Of RDORecipient)
-            SyncLock Mail.Profile.Sync
-                Return List.Select(Function(r) New RDORecipient(Me, r)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDORecipient
-            Get
-                Return At(Index)
-            End Get
-        End Property
-
-        ''' <summary>Adds a To recipient (resolved at once where the profile knows it or it is an address).</summary>
-        Public Function Add(Name As String) As RDORecipient
-            Dim r = RecipientData.Make(Mail.Profile, Name, 1)
-            SyncLock Mail.Profile.Sync
-                List.Add(r)
-                Mail.Saved = False
-            End SyncLock
-            Return New RDORecipient(Me, r)
-        End Function
-
-        Public Sub Remove(Index As Integer)
-            SyncLock Mail.Profile.Sync
-                List.RemoveAt(Index - 1)
-                Mail.Saved = False
-            End SyncLock
+            MyBase.New(mail, list, Function(r) New RDORecipient(mail, list, r))
         End Sub
 
         Public Sub Clear()
-            SyncLock Mail.Profile.Sync
-                List.Clear()
-                Mail.Saved = False
-            End SyncLock
+            Mail.Edit(Sub() List.Clear())
         End Sub
 
         Public Function ResolveAll(Optional ShowDialog As Object = Nothing, Optional ParentWndHandle As Object = Nothing) As Boolean Implements IRDORecipients.ResolveAll
-            SyncLock Mail.Profile.Sync
-                Dim ok = True
-                For Each r In List
-                    ok = r.Resolve(Mail.Profile) AndAlso ok
-                Next
-                Return ok
-            End SyncLock
+            Return ResolveEach()
         End Function
 
         ''' <summary>Replaces the list with copies of another's (assigning a list to itself, as a ByRef copy-back does, changes nothing).</summary>
         Friend Sub CopyFrom(other As RDORecipients)
             If other.List Is List Then Return
-            SyncLock Mail.Profile.Sync
-                Dim copies = other.List.Select(Function(r) r.Clone()).ToList()
-                List.Clear()
-                List.AddRange(copies)
-                Mail.Saved = False
-            End SyncLock
-        End Sub
-
-        Friend Sub Drop(r As RecipientData)
-            SyncLock Mail.Profile.Sync
-                List.Remove(r)
-                Mail.Saved = False
-            End SyncLock
+            Mail.Edit(Sub()
+                          Dim copies = other.List.Select(Function(r) r.Clone()).ToList()
+                          List.Clear()
+                          List.AddRange(copies)
+                      End Sub)
         End Sub
     End Class
 
     Public Class RDORecipient
-        ''' <summary>Stand-in: the stored recipient.</summary>
-        Public ReadOnly Property Data As RecipientData
-        Private ReadOnly List As RDORecipients
+        Inherits RecipientView
 
-        Friend Sub New(list As RDORecipients, data As RecipientData)
-            Me.List = list
-            Me.Data = data
+        Friend Sub New(mail As ItemData, list As List(Of RecipientData), data As RecipientData)
+            MyBase.New(mail, list, data)
         End Sub
 
         Public Property Name As String
@@ -481,28 +324,6 @@ Namespace Redemption
                 Data.Name = value
                 Data.Entry = Nothing
             End Set
-        End Property
-
-        Public ReadOnly Property Address As String
-            Get
-                Return Data.Address
-            End Get
-        End Property
-
-        ''' <summary>1 To, 2 CC, 3 BCC.</summary>
-        Public Property Type As Integer
-            Get
-                Return Data.Type
-            End Get
-            Set(value As Integer)
-                Data.Type = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Resolved As Boolean
-            Get
-                Return Data.Resolved
-            End Get
         End Property
 
         ''' <summary>Nothing while unresolved.</summary>
@@ -525,10 +346,6 @@ Namespace Redemption
         Public Function Resolve(Optional ShowDialog As Object = Nothing, Optional ParentWndHandle As Object = Nothing) As Boolean
             Return Data.Resolve(Profile.Current)
         End Function
-
-        Public Sub Delete()
-            List.Drop(Data)
-        End Sub
     End Class
 
     Public Interface IRDOAttachments
@@ -536,35 +353,16 @@ Namespace Redemption
     End Interface
 
     Public Class RDOAttachments
-        Inherits RDOList(Of RDOAttachment)
+        Inherits AttachmentList(Of RDOAttachment)
         Implements IRDOAttachments
-        Private ReadOnly Mail As RDOMail
 
         Friend Sub New(mail As RDOMail)
-            Me.Mail = mail
+            MyBase.New(mail.Data, Function(a) New RDOAttachment(mail, a))
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of RDOAttachment)
-            SyncLock Mail.Data.Profile.Sync
-                Return Mail.Data.Attachments.Select(Function(a) New RDOAttachment(Mail, a)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As RDOAttachment
-            Get
-                Return At(Index)
-            End Get
-        End Property
 
         ''' <summary>Attaches bytes (a Byte array), a file (path) or a message.</summary>
         Public Function Add(Source As Object, Optional Type As Object = Nothing, Optional Position As Object = Nothing, Optional DisplayName As Object = Nothing) As RDOAttachment Implements IRDOAttachments.Add
-            Dim a = Outlook.Attachments.MakeAttachment(Source)
-            If DisplayName IsNot Nothing Then a.DisplayName = CStr(DisplayName)
-            SyncLock Mail.Data.Profile.Sync
-                Mail.Data.Attachments.Add(a)
-                Mail.Data.Saved = False
-            End SyncLock
-            Return New RDOAttachment(Mail, a)
+            Return Attach(Source, DisplayName)
         End Function
 
         Public Sub Remove(Index As Integer)
@@ -577,14 +375,13 @@ Namespace Redemption
     End Interface
 
     Public Class RDOAttachment
+        Inherits AttachmentView
         Implements IRDOAttachment
-        ''' <summary>Stand-in: the stored attachment.</summary>
-        Public ReadOnly Property Data As AttachmentData
         Private ReadOnly Mail As RDOMail
 
         Friend Sub New(mail As RDOMail, data As AttachmentData)
+            MyBase.New(data)
             Me.Mail = mail
-            Me.Data = data
         End Sub
 
         Public ReadOnly Property Parent As RDOMail
@@ -620,12 +417,6 @@ Namespace Redemption
             End Get
         End Property
 
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Data.Data.Length
-            End Get
-        End Property
-
         Public ReadOnly Property Type As Integer
             Get
                 Return Data.Method
@@ -639,30 +430,19 @@ Namespace Redemption
                 End SyncLock
             End Get
             Set(value As Object)
-                SyncLock Mail.Data.Profile.Sync
-                    Data.SetProp(TagOf(PropTag), value)
-                    Mail.Data.Saved = False
-                End SyncLock
+                Mail.Data.Edit(Sub() Data.SetProp(TagOf(PropTag), value))
             End Set
         End Property
 
-        Public Sub SaveAsFile(Path As String)
-            File.WriteAllBytes(Path, Data.Data)
-        End Sub
-
         Public Sub Delete()
-            SyncLock Mail.Data.Profile.Sync
-                Mail.Data.Attachments.Remove(Data)
-                Mail.Data.Saved = False
-            End SyncLock
+            Mail.Data.Edit(Sub() Mail.Data.Attachments.Remove(Data))
         End Sub
     End Class
 
     Friend Module ItemLookup
         ''' <summary>The stored item behind an Outlook MailItem, an RDOMail or a SafeMailItem.</summary>
         Friend Function ItemOf(o As Object) As ItemData
-            If TypeOf o Is Outlook.MailItem Then Return CType(o, Outlook.MailItem).Data
-            If TypeOf o Is RDOMail Then Return CType(o, RDOMail).Data
+            If TypeOf o Is ItemView Then Return CType(o, ItemView).Data
             If TypeOf o Is SafeMailItem Then Return ItemOf(CType(o, SafeMailItem).Item)
             Throw New COMException("Not a message: " & If(o Is Nothing, "Nothing", o.GetType().Name), &H80070057)
         End Function
@@ -722,32 +502,18 @@ Namespace Redemption
     End Class
 
     Public Class Attachments
-        Inherits RDOList(Of Attachment)
-        Private ReadOnly Mail As ItemData
+        Inherits AttachmentList(Of Attachment)
 
         Friend Sub New(mail As ItemData)
-            Me.Mail = mail
+            MyBase.New(mail, Function(a) New Attachment(a))
         End Sub
-
-        Protected Overrides Function Snapshot() As List(Of Attachment)
-            SyncLock Mail.Profile.Sync
-                Return Mail.Attachments.Select(Function(a) New Attachment(a)).ToList()
-            End SyncLock
-        End Function
-
-        Default Public ReadOnly Property Item(Index As Object) As Attachment
-            Get
-                Return At(Index)
-            End Get
-        End Property
     End Class
 
     Public Class Attachment
-        ''' <summary>Stand-in: the stored attachment.</summary>
-        Public ReadOnly Property Data As AttachmentData
+        Inherits AttachmentView
 
         Friend Sub New(data As AttachmentData)
-            Me.Data = data
+            MyBase.New(data)
         End Sub
 
         Public ReadOnly Property FileName As String
@@ -769,21 +535,11 @@ Namespace Redemption
             End Get
         End Property
 
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Data.Data.Length
-            End Get
-        End Property
-
         Public ReadOnly Property Fields(PropTag As Object) As Object
             Get
                 Return Data.GetProp(TagOf(PropTag))
             End Get
         End Property
-
-        Public Sub SaveAsFile(Path As String)
-            File.WriteAllBytes(Path, Data.Data)
-        End Sub
     End Class
 
     ''' <summary>The user of the current profile's default account (Profile.Current: there is no session argument).</summary>
