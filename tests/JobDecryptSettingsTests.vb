@@ -59,6 +59,7 @@ Public Class JobDecryptSettingsTests
 
         Dim copy = Items("Bob/Inbox").Single(Function(i) i.Subject = "Plan " & LG(46))
         Assert.Equal("Secret body", copy.Body)
+        Assert.Equal(New Byte() {0, 1, 2, 250, 13, 10, 0, 42}, copy.Attachments.Single().Data)
         Assert.Equal("regimail", copy.Categories)
         Assert.Equal(CInt(Microsoft.Office.Interop.Outlook.OlSensitivity.olPrivate), copy.Sensitivity)
         Assert.Equal(carrier.ReceivedTime, copy.ReceivedTime)

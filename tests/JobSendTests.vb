@@ -6,20 +6,17 @@ Public Class JobSendTests
     <Fact>
     Public Sub SendProtectedGoesOutAsCarrierWithContainer()
         StartAs("alice")
-        Dim data = SendAliceToBob("Plan")
+        SendAliceToBob("Plan")
 
         Dim carrier = Items("Bob/Inbox").Single()
         Assert.Equal("Plan", carrier.Subject)
+        Assert.Equal("bob@b.example", carrier.Recipients.Single().SmtpAddress)
         Assert.EndsWith(".rgf", carrier.Attachments.Single().FileName)
+        Assert.NotEmpty(carrier.Attachments.Single().Data)
         Assert.Contains("Alice Example", carrier.HTMLBody)
+        ' The saved original is closed and deleted; one copy of the carrier stays in Sent Items.
         Assert.Empty(Items("Alice/Drafts"))
+        Assert.Empty(Items("Alice/Deleted Items"))
         Assert.Single(Items("Alice/Sent Items"))
-
-        Configure("bob")
-        Host.SelectItems("Bob/Inbox", 1)
-        Host.Click("ConvertSelnemexMain")
-        Dim copy = Items("Bob/Inbox").Single(Function(i) i.Subject = "Plan (decrypted)")
-        Assert.Equal("Secret body", copy.Body)
-        Assert.Equal(data, copy.Attachments.Single().Data)
     End Sub
 End Class

@@ -132,6 +132,8 @@ Namespace OutlookHost
         End Sub
 
         Private Shared Sub FillForm(f As Form, ans As String, what As String)
+            Dim shownText = AllControls(f).OfType(Of TextBox)().Where(Function(c) c.Name <> "")
+            Say("  " & what & " shows " & String.Join(", ", shownText.Select(Function(c) c.Name & "=" & If(c.UseSystemPasswordChar, "***", c.Text))))
             Dim parts = ans.Split(";"c), button = parts(parts.Length - 1).Trim()
             For Each p In parts
                 Dim k = p.IndexOf("="c), v = p.Substring(k + 1)
@@ -164,6 +166,10 @@ Namespace OutlookHost
                 If b IsNot Nothing Then Return b
             Next
             Return Nothing
+        End Function
+
+        Private Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
+            Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
         End Function
 
         Private Shared Sub Say(line As String)
