@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports ralteRel.SelnemexToolkit
 
 ''' <summary>
 ''' The proxy settings dialog SetProxy opens: proxy, PAC URL, proxy user and password of the

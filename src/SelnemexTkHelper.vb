@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Imports System.Text
-Imports ralteRel.SelnemexToolkit
 
 ''' <summary>
 ''' The add-in's access to the selnemex toolkit: one shared context, created from the account
@@ -12,7 +11,6 @@ Public Module SelnemexTkHelper
 
     Public Enum Return_Codes As Integer
         RTK_SUCCESS = 0
-        RTK_INVALID_SESSION = 1
         RTK_UNDEFINED_ERROR = 999
     End Enum
 

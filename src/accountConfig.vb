@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Imports System.Web.Script.Serialization
-Imports ralteRel.SelnemexToolkit
 
 ''' <summary>
 ''' What getConfig found: whether a configuration could be loaded, whether it comes from an

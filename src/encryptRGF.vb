@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports ralteRel.SelnemexToolkit
 
 ''' <summary>
 ''' The counterpart of decryptRGF: the caller fills recipients, sender, subject, body and

@@ -29,6 +29,8 @@ Public MustInherit Class AddInTest
             "bob" & vbTab & "pw-bob" & vbTab & "bob@b.example" & vbTab & "Bob Builder" & vbLf &
             "carol" & vbTab & "pw-carol" & vbTab & "carol@c.example" & vbTab & "Carol Cole" & vbLf)
         Environment.SetEnvironmentVariable("APPDATA", AppData)
+        ' The weekly update check is not due, so no test reaches the network.
+        SaveSetting(APP, "Update", "lastUpdateCheck", Date.Now.ToShortDateString)
     End Sub
 
     Protected Sub New()
@@ -36,11 +38,9 @@ Public MustInherit Class AddInTest
             File.Delete(stale)
         Next
         Try
-            DeleteSetting(APP)
+            DeleteSetting(APP, "Settings")
         Catch
         End Try
-        ' The weekly update check is not due, so no test reaches the network.
-        SaveSetting(APP, "Update", "lastUpdateCheck", Date.Now.ToShortDateString)
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\selnemex", False)
         If File.Exists(LogFile) Then File.Delete(LogFile)
         DialogAnswerer.Reset()
