@@ -97,6 +97,8 @@ Public Class JobDecryptSettingsTests
         Assert.StartsWith(LG(8) & "|" & notRecipient.Substring(0, notRecipient.IndexOf("<provider>")), texts(3))
         Assert.Equal(4, texts.Count)
         Assert.DoesNotContain(Items("Bob/Inbox").Concat(Items("Phone/Inbox")), Function(i) i.Subject.EndsWith(LG(46)))
+        ' A refused decryption turns the check of arriving mail back on.
+        Assert.False(ralteRel.Connect.selnemexDoNotCheckIncomming)
     End Sub
 
     <Fact>
