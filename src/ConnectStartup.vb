@@ -47,7 +47,6 @@ Partial Public Class Connect
                 AddHandler observer.InboxItems.ItemAdd, AddressOf observer.FolderEvent_OnItemAdd
                 ObservedStores.Add(store)
                 ObservedFolderItems.Add(observer.InboxItems)
-                storeObservers.Add(observer)
             End If
         Next
 
@@ -88,11 +87,6 @@ Err:    Select Case SayError(Err.Description & vbCr _
                 Resume Next
         End Select
     End Sub
-
-    ''' <summary>
-    ''' Keeps the inbox observers alive for the lifetime of the add-in.
-    ''' </summary>
-    Private Shared storeObservers As New List(Of StoreEvent)
 
     ''' <summary>
     ''' Registers MailItem_BeforeAttachmentOpen for each mail opened in an inspector.
