@@ -177,13 +177,17 @@ Public Class JobAccountToolsTests
     <Fact>
     Public Sub UpdateCheckFailsQuietlyOfflineAndRefusesAForeignSignature()
         StartHost()
-        ' A refused port on this machine as proxy: the request fails at once, without a DNS look-up or the network.
+        ' A proxy on this machine that hangs up at once: the request fails without a DNS look-up or the network.
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        listener.BeginAcceptTcpClient(Sub(r) listener.EndAcceptTcpClient(r).Close(), Nothing)
         Dim proxy = WebRequest.DefaultWebProxy
-        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:1")
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port)
         Try
             Assert.Equal("", modCommon.NewAddInVersionAvailable())
         Finally
             WebRequest.DefaultWebProxy = proxy
+            listener.Stop()
         End Try
 
         modCommon.InstallUpdate(New Uri(TempFile("setup.cer", Convert.FromBase64String(ForeignCertificate))).AbsoluteUri)
