@@ -677,9 +677,9 @@ Err:        Select Case SayError(Err.Description & vbCr _
         End If
 
 myFinish:
-        ' Only paths that reach myFinish update the cached status. The error path jumps to
-        ' myLoopEnd and keeps the previous value.
-        lastRgfStatus = enabled_ReconvertPossible     ' we need to store it for any next pass.
+        ' Only paths that reach myFinish with the mail currentEntryID names update the cached
+        ' status. Other selections and the error path (to myLoopEnd) keep the previous value.
+        If TempMails IsNot Nothing AndAlso TempMails.EntryID = currentEntryID Then lastRgfStatus = enabled_ReconvertPossible     ' we need to store it for any next pass.
 
         lastPos = "Finished loop"
 myLoopEnd:
@@ -844,12 +844,14 @@ Err:        Select Case SayError(Err.Description & vbCr _
             End If
             Dim myUserAns As DialogResult
             myUserAns = MessageBox.Show(LG(76, "", "", "", "", "", ""), "selnemex Outlook AddIn", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            ' On Yes the mail is reconverted and the result is shown. On No nothing else
-            ' happens.
+            ' On Yes the mail is reconverted and, when a copy came back, the protected mail is
+            ' closed and the copy shown. On No nothing else happens.
             If myUserAns = Windows.Forms.DialogResult.Yes Then
                 Dim tempMail As MailItem = selnemex_ReconvertRegimail(myCurrentMail)
-                myCurrentMail.Close(Outlook.OlInspectorClose.olDiscard)
-                tempMail.Display()
+                If Not tempMail Is Nothing Then
+                    myCurrentMail.Close(Outlook.OlInspectorClose.olDiscard)
+                    tempMail.Display()
+                End If
                 CleanupObject(tempMail, Nothing, Nothing)
             End If
             CleanupObject(myCurrentMail, Nothing, Nothing)
@@ -1493,8 +1495,10 @@ Err:        Select Case SayError(Err.Description & vbCr _
                 If maPair Is Nothing Then Exit Select
                 If Not findDecryptedCopy(maPair, True) Then
                     myNewMail = selnemex_ReconvertRegimail(maPair)
-                    enabled_ReconvertPossible = False
-                    myNewMail.Display()
+                    If Not myNewMail Is Nothing Then
+                        enabled_ReconvertPossible = False
+                        myNewMail.Display()
+                    End If
                 End If
             Case "ReplySelnemex"
                 If NewItem Is Nothing Then Exit Select

@@ -236,8 +236,8 @@ Friend Module modSelnemexFunctions
         End If
         CleanupObject(NewParent, OldParent)
 
-' Reached from the normal path and from a failed duplicate. It re-enables the incoming mail check
-' disabled above.
+' Reached from the normal path, from a refused decryption and from a failed duplicate. It
+' re-enables the incoming mail check disabled above.
 Cleanup:
         Connect.selnemexDoNotCheckIncomming = False
         pCurrStep = "Before last cleanup"

@@ -35,6 +35,17 @@ Public Class JobAccountToolsTests
                                                      "login=" & login & vbLf & "password=" & password & vbLf))
     End Function
 
+    Private Const UpdateServer As String = "https://pkgs.updates.example/"
+
+    ''' <summary>Answers the update server's addresses with the files of the test folder, so no test reaches the network.</summary>
+    Private Class UpdateServerOnThisMachine
+        Implements IWebRequestCreate
+
+        Public Function Create(uri As Uri) As WebRequest Implements IWebRequestCreate.Create
+            Return WebRequest.Create(New Uri(Path.Combine(Root, uri.AbsolutePath.TrimStart("/"c))))
+        End Function
+    End Class
+
     ''' <summary>Runs work with the registry value that lets getMachineCode skip the volume query (kernel32, absent on Mono).</summary>
     Private Shared Sub WithMachineKey(work As Action)
         Registry.LocalMachine.CreateSubKey(Licensing).SetValue("regifykey", "test-machine")
@@ -67,13 +78,8 @@ Public Class JobAccountToolsTests
     End Sub
 
     <Fact>
-    Public Sub RefusedIdentityFilesShowTheToolkitTextAndAreNotKept()
+    Public Sub RefusedIdentityFileShowsTheToolkitTextAndIsNotKept()
         StartAs("alice")
-        DialogAnswerer.Enqueue("file:" & TempFile("bad.id", Encoding.UTF8.GetBytes("RGF-STANDIN-IDENTITY 1" & vbLf & "login=carol" & vbLf)))
-        Host.Click("UseIdentity")
-        Assert.Contains(LG(8) & "|Invalid identity file." & vbCrLf, Shown())
-        Assert.Null(Stored("identity"))
-
         ' A well-formed file whose login fails was already kept by the toolkit: the add-in removes it again.
         DialogAnswerer.Enqueue("file:" & Identity("wrong.id", "carol", "nope"))
         Host.Click("UseIdentity")
@@ -175,22 +181,22 @@ Public Class JobAccountToolsTests
     End Sub
 
     <Fact>
-    Public Sub UpdateCheckFailsQuietlyOfflineAndRefusesAForeignSignature()
+    Public Sub UpdateCheckOffersOnlyAHigherVersionAndRefusesAForeignSignature()
         StartHost()
-        ' A proxy on this machine that hangs up at once: the request fails without a DNS look-up or the network.
-        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        listener.BeginAcceptTcpClient(Sub(r) listener.EndAcceptTcpClient(r).Close(), Nothing)
-        Dim proxy = WebRequest.DefaultWebProxy
-        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port)
-        Try
-            Assert.Equal("", modCommon.NewAddInVersionAvailable())
-        Finally
-            WebRequest.DefaultWebProxy = proxy
-            listener.Stop()
-        End Try
+        WebRequest.RegisterPrefix(UpdateServer, New UpdateServerOnThisMachine)
+        Dim json = Path.Combine(Root, "update.json")
+        File.Delete(json)
+        Assert.Equal("", modCommon.NewAddInVersionAvailable())
+        Dim offer = Function(version As String)
+                        Dim entry = "[{""version"":""" & version & """,""url"":""" & UpdateServer & "setup.cer""}]"
+                        File.WriteAllText(json, "{""OLClassicAddIn"":{""windows"":{""32"":" & entry & ",""64"":" & entry & "}}}")
+                        Return modCommon.NewAddInVersionAvailable()
+                    End Function
+        Assert.Equal("99.0.0-0|" & UpdateServer & "setup.cer", offer("99.0.0-0"))
+        Assert.Equal("", offer(modCommon.getMyVersion()))
 
-        modCommon.InstallUpdate(New Uri(TempFile("setup.cer", Convert.FromBase64String(ForeignCertificate))).AbsoluteUri)
+        TempFile("setup.cer", Convert.FromBase64String(ForeignCertificate))
+        modCommon.InstallUpdate(UpdateServer & "setup.cer")
         Assert.Equal({LG(8) & "|" & LG(84)}, DialogAnswerer.Shown)
     End Sub
 

@@ -77,7 +77,6 @@ Public Class JobComposeSendTests
 
     <Fact>
     Public Sub DenyKeepOriginalPolicyDeletesTheOriginalDespiteTheSetting()
-        ' Fails today: the SendSelnemex handler reads KeepOriginal without the policy, so the draft stays.
         Policy("DenyKeepOriginal", "1")
         SaveSetting(APP, "Settings", "KeepOriginal", "1")
         StartAs("alice")

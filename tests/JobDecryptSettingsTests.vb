@@ -58,7 +58,7 @@ Public Class JobDecryptSettingsTests
         Host.Click("ConvertSelnemexMain")
 
         Dim copy = Items("Bob/Inbox").Single(Function(i) i.Subject = "Plan " & LG(46))
-        Assert.Equal("Secret body", copy.Body)
+        Assert.Equal(SecretBody, copy.Body)
         Assert.Equal(New Byte() {0, 1, 2, 250, 13, 10, 0, 42}, copy.Attachments.Single().Data)
         Assert.Equal("regimail", copy.Categories)
         Assert.Equal(CInt(Microsoft.Office.Interop.Outlook.OlSensitivity.olPrivate), copy.Sensitivity)
@@ -89,13 +89,22 @@ Public Class JobDecryptSettingsTests
         Configure("carol")
         Host.SelectItems("Bob/Inbox", 1)
         Host.Click("ConvertSelnemexMain")
+        ' The read window and the opened container end with the toolkit's text alone; the mail stays open.
+        Host.Open("Bob/Inbox", 1)
+        Host.Click("read:ConvertSelnemexInspector")
+        DialogAnswerer.Enqueue("Yes")
+        Assert.EndsWith("opening cancelled by the add-in" & vbLf, Host.OpenAttachment(1))
+        Assert.Equal("Plan", Host.ActiveItem.Subject)
 
         Dim texts = DialogAnswerer.Shown
         Assert.Equal({LG(69), LG(72), LG(74)}, texts.Take(3).Select(Function(t) t.Split("|"c)(1)))
         Dim notRecipient = (ralteRel.ErrorMessages_en.ErrorMessageMap(25) & "\n\n" & ralteRel.ErrorMessages_en.ErrorDescMap(25)).
             Replace("\n", vbCrLf).Replace("<emails>", "bob@b.example")
-        Assert.StartsWith(LG(8) & "|" & notRecipient.Substring(0, notRecipient.IndexOf("<provider>")), texts(3))
-        Assert.Equal(4, texts.Count)
+        For Each i In {3, 4, 6}
+            Assert.StartsWith(LG(8) & "|" & notRecipient.Substring(0, notRecipient.IndexOf("<provider>")), texts(i))
+        Next
+        Assert.Equal("selnemex Outlook AddIn|" & LG(76), texts(5))
+        Assert.Equal(7, texts.Count)
         Assert.DoesNotContain(Items("Bob/Inbox").Concat(Items("Phone/Inbox")), Function(i) i.Subject.EndsWith(LG(46)))
         ' A refused decryption turns the check of arriving mail back on.
         Assert.False(ralteRel.Connect.selnemexDoNotCheckIncomming)
@@ -106,7 +115,7 @@ Public Class JobDecryptSettingsTests
         CarriersForBob("Plan", "Memo")
         Host.Open("Bob/Inbox", 1)
         Host.Click("read:ConvertSelnemexInspector")
-        Assert.Equal("Secret body", Items("Bob/Inbox").Single(Function(i) i.Subject = "Plan " & LG(46)).Body)
+        Assert.Equal(SecretBody, Items("Bob/Inbox").Single(Function(i) i.Subject = "Plan " & LG(46)).Body)
 
         Host.Open("Bob/Inbox", 2)
         DialogAnswerer.Enqueue("No")
@@ -131,7 +140,7 @@ Public Class JobDecryptSettingsTests
         Host.Wait(3)
         Assert.Single(Items("Bob/Inbox"))
         WaitUntil(Function() Items("Bob/Inbox").Count = 2, 5)
-        Assert.Equal("Secret body", Items("Bob/Inbox").Single(Function(i) i.Subject = "Auto " & LG(46)).Body)
+        Assert.Equal(SecretBody, Items("Bob/Inbox").Single(Function(i) i.Subject = "Auto " & LG(46)).Body)
         Assert.Equal(0, ralteRel.Connect.selnemexToReconvert.Count)
     End Sub
 
@@ -143,6 +152,11 @@ Public Class JobDecryptSettingsTests
         Assert.Equal("ConvertSelnemexMain=True ReplySelnemex=True ForwardSelnemex=True", Buttons())
         Host.SelectItems("Bob/Inbox", 2)
         Assert.Equal("ConvertSelnemexMain=False ReplySelnemex=True ForwardSelnemex=True", Buttons())
+        ' Selecting the protected mail again after two mails restores its state.
+        Host.SelectItems("Bob/Inbox", 1)
+        Host.SelectItems("Bob/Inbox", 1, 2)
+        Host.SelectItems("Bob/Inbox", 1)
+        Assert.Equal("ConvertSelnemexMain=True ReplySelnemex=True ForwardSelnemex=True", Buttons())
     End Sub
 
     ' The same kind of mail (with an .rgf) where the buttons must stay off: several, S/MIME, Outbox, Drafts, non-mail folder.
@@ -159,8 +173,6 @@ Public Class JobDecryptSettingsTests
         Next
         Const Off = "ConvertSelnemexMain=False ReplySelnemex=False ForwardSelnemex=False"
 
-        Host.SelectItems("Bob/Inbox", 1)
-        Assert.Equal("ConvertSelnemexMain=True ReplySelnemex=True ForwardSelnemex=True", Buttons())
         Host.SelectItems("Bob/Inbox", 1, 2)
         Assert.Equal(Off, Buttons())
         Host.SelectItems("Bob/Inbox", 3)
@@ -216,9 +228,6 @@ Public Class JobDecryptSettingsTests
 
         SendAliceToBob("Forced")
         Assert.Contains(vbLf & "days: 5" & vbLf, Header(Items("Bob/Inbox").Single()))
-        ' The original is not kept (fails now: the SendSelnemex path ignores DenyKeepOriginal).
-        Assert.Empty(Items("Alice/Drafts"))
-        Assert.Empty(Host.Folder("Alice/Sent Items").Folders)
     End Sub
 
     <Fact>

@@ -114,10 +114,13 @@ Public MustInherit Class AddInTest
         Return Host.Click("compose:SendSelnemex")
     End Function
 
+    ''' <summary>The body of SendAliceToBob's mail: plain text with a CRLF, which the decrypted copy keeps exactly.</summary>
+    Protected Const SecretBody As String = "Secret" & vbCrLf & "body"
+
     ''' <summary>Alice sends a protected mail with one attachment to Bob; Bob's Inbox holds the carrier.</summary>
     Protected Function SendAliceToBob(subject As String) As Byte()
         Dim data As Byte() = {0, 1, 2, 250, 13, 10, 0, 42}
-        ComposeProtected("bob@b.example", subject, "Secret body", TempFile("plan.bin", data))
+        ComposeProtected("bob@b.example", subject, SecretBody, TempFile("plan.bin", data))
         Return data
     End Function
 End Class

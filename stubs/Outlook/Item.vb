@@ -7,6 +7,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Linq
 Imports System.Text.RegularExpressions
+Imports System.Xml
 Imports System.Xml.Linq
 
 Namespace OutlookStandIn
@@ -469,12 +470,6 @@ Namespace OutlookStandIn
             End Set
         End Property
 
-        Public ReadOnly Property CreationTime As DateTime
-            Get
-                Return LocalTime(PR_CREATION_TIME)
-            End Get
-        End Property
-
         Private Function LocalTime(tag As Integer) As DateTime
             Dim v = GetProp(tag)
             If v Is Nothing Then Return New DateTime(4501, 1, 1)
@@ -639,7 +634,10 @@ Namespace OutlookStandIn
                     x.Add(ux)
                 Next
             End SyncLock
-            x.Save(path)
+            ' Entitized line breaks keep a body's CR and LF exact through the XML reader.
+            Using w = XmlWriter.Create(path, New XmlWriterSettings With {.NewLineHandling = NewLineHandling.Entitize})
+                x.Save(w)
+            End Using
         End Sub
 
         Public Shared Function ReadMsg(p As Profile, path As String) As ItemData

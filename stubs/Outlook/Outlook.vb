@@ -59,10 +59,6 @@ Namespace Microsoft.Office.Interop.Outlook
     End Enum
 
     Public Enum OlSaveAsType
-        olTXT = 0
-        olTemplate = 2
-        olMSG = 3
-        olHTML = 5
         olMSGUnicode = 9
     End Enum
 
@@ -500,12 +496,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property FolderPath As String
-            Get
-                Return "\\" & Data.Path.Replace("/", "\")
-            End Get
-        End Property
-
         Public ReadOnly Property DefaultItemType As OlItemType
             Get
                 Return CType(Data.DefaultItemType, OlItemType)
@@ -581,12 +571,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property IsCachedExchange As Boolean
-            Get
-                Return Data.IsExchange AndAlso Equals(Bag(Data.Props, &H6632000B), True)
-            End Get
-        End Property
-
         ''' <summary>Reads and writes the store's properties (PR 0x6632000B: cached Exchange mode, set for Exchange stores).</summary>
         Public ReadOnly Property PropertyAccessor As PropertyAccessor
             Get
@@ -597,10 +581,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Function GetDefaultFolder(FolderType As OlDefaultFolders) As MAPIFolder
             Return New Folder(Data.GetDefaultFolder(FolderType))
-        End Function
-
-        Public Function GetRootFolder() As MAPIFolder
-            Return New Folder(Data.IpmRoot)
         End Function
     End Class
 

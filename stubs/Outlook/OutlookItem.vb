@@ -196,15 +196,10 @@ Namespace Microsoft.Office.Interop.Outlook
             GetInspector.Close(SaveMode)
         End Sub
 
-        ''' <summary>Writes the item to a file: the stand-in's own .msg format (read back by RDOSession.GetMessageFromMsgFile
-        ''' and Application.CreateItemFromTemplate), or the text or HTML body for olTXT and olHTML.</summary>
+        ''' <summary>Writes the item to a file in the stand-in's own .msg format (read back by RDOSession.GetMessageFromMsgFile
+        ''' and Application.CreateItemFromTemplate), whatever the type.</summary>
         Public Sub SaveAs(Path As String, Optional Type As Object = Nothing)
-            Dim t = If(Type Is Nothing, OlSaveAsType.olMSG, CType(CInt(Type), OlSaveAsType))
-            Select Case t
-                Case OlSaveAsType.olTXT : File.WriteAllText(Path, "Subject: " & Subject & vbCrLf & vbCrLf & Body)
-                Case OlSaveAsType.olHTML : File.WriteAllText(Path, HTMLBody)
-                Case Else : Data.WriteMsg(Path)
-            End Select
+            Data.WriteMsg(Path)
         End Sub
 
         ''' <summary>Outlook's Send: raises Application.ItemSend (Cancel stops it), needs resolvable recipients, closes the
@@ -567,10 +562,6 @@ Namespace Microsoft.Office.Interop.Outlook
             SyncLock P.Sync
                 Writer(TagOf(SchemaName), Value)
             End SyncLock
-        End Sub
-
-        Public Sub DeleteProperty(SchemaName As String)
-            SetProperty(SchemaName, Nothing)
         End Sub
     End Class
 End Namespace

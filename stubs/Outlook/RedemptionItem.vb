@@ -99,15 +99,6 @@ Namespace Redemption
             End Set
         End Property
 
-        Public Property SentOnBehalfOfName As String
-            Get
-                Return CStr(If(Data.GetProp(PR_SENT_REPRESENTING_NAME), ""))
-            End Get
-            Set(value As String)
-                Data.SetProp(PR_SENT_REPRESENTING_NAME, value)
-            End Set
-        End Property
-
         Public Property SentOnBehalfOfEmailAddress As String
             Get
                 Return CStr(If(Data.GetProp(PR_SENT_REPRESENTING_EMAIL_ADDRESS), ""))
@@ -247,10 +238,6 @@ Namespace Redemption
         ''' <summary>Shows the message in an Outlook inspector.</summary>
         Public Sub Display(Optional Modal As Object = Nothing, Optional ParentWnd As Object = Nothing)
             Data.View.Display()
-        End Sub
-
-        Public Sub SaveAs(Path As String, Optional Type As Object = Nothing)
-            Data.WriteMsg(Path)
         End Sub
     End Class
 

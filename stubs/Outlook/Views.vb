@@ -132,21 +132,9 @@ Namespace OutlookStandIn
             End Set
         End Property
 
-        Public ReadOnly Property SenderName As String
-            Get
-                Return CStr(If(Data.GetProp(PR_SENDER_NAME), ""))
-            End Get
-        End Property
-
         Public ReadOnly Property SenderEmailAddress As String
             Get
                 Return CStr(If(Data.GetProp(PR_SENDER_EMAIL_ADDRESS), ""))
-            End Get
-        End Property
-
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return Data.CreationTime
             End Get
         End Property
 
@@ -308,9 +296,5 @@ Namespace OutlookStandIn
                 Return Data.Data.Length
             End Get
         End Property
-
-        Public Sub SaveAsFile(Path As String)
-            File.WriteAllBytes(Path, Data.Data)
-        End Sub
     End Class
 End Namespace

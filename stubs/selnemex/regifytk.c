@@ -18,13 +18,12 @@
 #include <time.h>
 #include "selnemex-util.h"
 
-/* rtkCtxOpt (42..70), rtkMsgContent (23..42), rtkEventType */
+/* rtkCtxOpt (42..70), rtkMsgContent (23..41), rtkEventType */
 enum { O_PROXY = 42, O_PROXY_PASS = 45, O_PROVIDER = 46, O_USER = 47, O_PASS = 48,
        O_IDENTITY = 50, O_DEFAULT_DAYS = 52, O_USER_DATA = 60, O_LOGIN_URL = 70,
        NOPT = O_LOGIN_URL - O_PROXY + 1 };
 enum { M_SENDER = 23, M_SENDER_NAME = 24, M_SENDER_INFO = 25, M_RECIPIENTS = 27, M_SUBJECT = 28,
-       M_BODY = 29, M_DATE = 31, M_DAYS = 32, M_ATT_COUNT = 33, M_HTML = 41, M_TEXT = 42,
-       NPIECE = M_TEXT - M_SENDER + 1 };
+       M_BODY = 29, M_DATE = 31, M_DAYS = 32, M_HTML = 41, NPIECE = M_HTML - M_SENDER + 1 };
 enum { E_CONNECTING = 124, E_LOGIN = 126, E_LOGIN_SUCCESS = 127, E_CREATE_RGF = 130,
        E_OPEN_RGF = 131, E_RGF_CREATED = 132, E_RGF_PARSED = 134, E_START_TRANSACTION = 135,
        E_REQUEST_KEY = 136, E_TRANSACTION_FAILED = 137, E_TRANSACTION_DONE = 138,
@@ -265,12 +264,7 @@ int rtkAttGetData(void *att, void **data, int *len)
 
 /* ---- library level ---- */
 
-const char *rtkVersion(void) { return "5.2stand-in/Linux"; }
 const char *rtkLastError(void) { return sdup(lasterr); }
-int rtkIsPermanentError(int code)
-{
-    return code == 10 || code == 11 || code == 25 || code == 62 || code == 65;
-}
 
 /* ---- context ---- */
 
@@ -378,21 +372,6 @@ int rtkGet(void *ctx, int opt, char **value)
     return 0;
 }
 
-int rtkReset(void *ctx, int resetAll)
-{
-    static const int opts[] = { O_PROXY, O_PROXY + 1, O_PROXY + 2, O_PROXY + 3, O_PROVIDER,
-                                O_USER, O_PASS, O_IDENTITY, O_USER_DATA, O_LOGIN_URL };
-    Ctx *c = ctx;
-    int i;
-    if (!c) return fail(2, "no context");
-    rtkLogout(c);
-    for (i = resetAll ? 0 : 4; i < 10; i++) {   /* the keyTest key goes with RTK_LOGIN_URL */
-        setstr(&OPT(c, opts[i]), NULL);
-        store_put(c->store, store_keys[i], NULL);
-    }
-    return 0;
-}
-
 int rtkLogin(void *ctx)
 {
     Ctx *c = ctx;
@@ -478,7 +457,7 @@ int rtkFreeMsg(void *msg)
 int rtkMsgSet(void *msg, int piece, const char *value)
 {
     Msg *m = msg;
-    if (!m || piece < M_SENDER || piece > M_TEXT) return fail(2, "no message or unknown piece");
+    if (!m || piece < M_SENDER || piece > M_HTML) return fail(2, "no message or unknown piece");
     setstr(&PIECE(m, piece), value);
     return 0;
 }
@@ -486,13 +465,9 @@ int rtkMsgSet(void *msg, int piece, const char *value)
 int rtkMsgGet(void *msg, int piece, char **out)
 {
     Msg *m = msg;
-    char num[24];
-    const char *v;
     if (!m || !out) return fail(2, "no message or out parameter");
-    if (piece < M_SENDER || piece > M_TEXT) { *out = (char *)""; return 0; }
-    v = PIECE(m, piece);
-    if (piece == M_ATT_COUNT) { sprintf(num, "%d", m->natt); v = num; }
-    setstr(&m->out[piece - M_SENDER], nz(v));
+    if (piece < M_SENDER || piece > M_HTML) { *out = (char *)""; return 0; }
+    setstr(&m->out[piece - M_SENDER], nz(PIECE(m, piece)));
     *out = m->out[piece - M_SENDER];
     return 0;
 }
@@ -591,8 +566,6 @@ int rtkEncrypt(void *msg, void **patt)
     free(h.d);
     setstr(&PIECE(m, M_HTML), "<html><body><p>@SENDERNAME@ (@SENDERADDRESS@) sent you a "
            "protected message.</p>\n<p>" HOW "</p></body></html>\n");
-    setstr(&PIECE(m, M_TEXT), "@SENDERNAME@ (@SENDERADDRESS@) sent you a protected message.\n\n"
-           HOW "\n");
     emit(c, E_RGF_CREATED);
     return 0;
 }

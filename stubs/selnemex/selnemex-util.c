@@ -1,7 +1,7 @@
 /* Stand-in for the closed native utility library the Outlook add-in in src/ binds as
  * selnemex-util.dll (src/SelnemexUtil.vb, src/SelnemexKvStore.vb); under Mono it loads this
  * file built as libselnemex-util.so. Only what the add-in and the toolkit stand-in use:
- * a key/value store kept as one file per key in a folder, plus version/last-error texts.
+ * a key/value store kept as one file per key in a folder.
  * Strings are UTF-8. Buffers handed out are malloc'd; the caller frees them with ruClear. */
 #define _POSIX_C_SOURCE 200809L
 #include <dirent.h>
@@ -26,14 +26,6 @@ static int fail(int code, const char *fmt, ...)
     return code;
 }
 
-static char *dupstr(const char *s)
-{
-    char *d = malloc(strlen(s) + 1);
-    return d ? strcpy(d, s) : NULL;
-}
-
-const char *ruLastError(void) { return dupstr(lasterr); }
-const char *ruVersion(void) { return dupstr("1.0stand-in/Linux"); }
 void *ruClear(void *o) { free(o); return NULL; }
 
 static int isdir(const char *p)

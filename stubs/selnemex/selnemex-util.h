@@ -10,7 +10,5 @@ int ruFileStoreSet(void *kvs, const char *key, const char *val, int64_t len);
 int ruFileStoreGet(void *kvs, const char *key, char **val, int64_t *len);
 int ruFileStoreList(void *kvs, const char *prefix, char **result);
 void *ruClear(void *o);
-const char *ruLastError(void);
-const char *ruVersion(void);
 
 #endif
