@@ -6,7 +6,6 @@
 #define _POSIX_C_SOURCE 200809L
 #include <dirent.h>
 #include <errno.h>
-#include <stdarg.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -15,16 +14,8 @@
 
 typedef struct { int unused; char dir[]; } Store; /* one block, so ruClear frees it; dir ends in '/' */
 
-static char lasterr[512];
-
-static int fail(int code, const char *fmt, ...)
-{
-    va_list ap;
-    va_start(ap, fmt);
-    vsnprintf(lasterr, sizeof lasterr, fmt, ap);
-    va_end(ap);
-    return code;
-}
+/* The text names the failure for a reader only: the add-in asks this library for no last error. */
+static int fail(int code, const char *why, ...) { (void)why; return code; }
 
 void *ruClear(void *o) { free(o); return NULL; }
 
