@@ -232,10 +232,12 @@ Err:        Select Case SayError(Err.Description & vbCr _
                     attachment = AttCol.Item(ai)
                     rgfName = attachment.FileName
 
-                    ' An attachment whose file name cannot be read is released and skipped.
+                    ' An attachment whose file name cannot be read is released and skipped; its
+                    ' error is cleared so the next attachments are still read.
                     If Err.Number <> 0 Then
                         'We are only interested in emails with at least one baby.rgf
                         CleanupObject(attachment, Nothing, Nothing)
+                        Err.Clear()
                         Continue For
                     End If
 
@@ -1423,6 +1425,8 @@ Err:        Select Case SayError(Err.Description & vbCr _
                         'pick the mail object from another variable here as we got a hammer from Microsoft/Outlook (again):
                         lastPos = "got good mailobject for response version"
                         maPair = useInline
+                        ' maPair now holds the inline item and is released at the end.
+                        useInline = Nothing
 
                         inlineType = 1
                     Else

@@ -167,7 +167,7 @@ ErrHandler:
                 text = Replace(text, token.Key, token.Value)
             Next
         End If
-        DoLog(LogLevels.ERR, "Toolkit error" & Str(code) & ": " & rtkLastError())
+        DoLog(LogLevels.ERR, "Toolkit error" & Str(code) & ": " & tkStringFromPtr(rtkLastError()))
         SayError(text)
     End Sub
 

@@ -195,10 +195,11 @@ Public Class SelnemexToolkit
     End Function
 
     ''' <summary>
-    ''' Gets last error for the library
+    ''' Gets last error for the library. The text stays owned by the library, so it comes back as
+    ''' IntPtr and the caller copies it.
     ''' </summary>
     <DllImport(DLL_NAME, CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function rtkLastError() As String
+    Public Shared Function rtkLastError() As IntPtr
     End Function
 
 

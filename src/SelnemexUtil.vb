@@ -9,11 +9,11 @@ Public Class SelnemexUtil
     Public Const DLL_NAME As String = "selnemex-util.dll"
 
     <DllImport(DLL_NAME, CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function ruVersion() As String
+    Public Shared Function ruVersion() As IntPtr
     End Function
 
     <DllImport(DLL_NAME, CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function ruLastError() As String
+    Public Shared Function ruLastError() As IntPtr
     End Function
 
 

@@ -448,7 +448,7 @@ Err_Handler:
             usRdoMailAccount = RDOMail.Account
             LastPos = "17c"
             ' Skip setting ReplyRecipients to compensate app crashing at send() in activesync accounts
-            If usRdoMailAccount.AccountType = Redemption.rdoAccountType.atEAS Then
+            If usRdoMailAccount IsNot Nothing AndAlso usRdoMailAccount.AccountType = Redemption.rdoAccountType.atEAS Then
                 SelnemexLogging.DoLog(2, "Skip setting ReplyRecipients because it will crash ActiveSync accounts (JD/22 Nov 2017)")
             Else
                 SelnemexLogging.DoLog(4, "Setting ReplyRecipients...")

@@ -36,7 +36,7 @@ Public Class decryptRGF
     Sub New(ByRef MailObject As Outlook.MailItem)
 
         ' Any runtime error jumps to ErrHandler. Choosing Retry there re-runs the statement that
-        ' failed.
+        ' failed; Cancel goes on with the cleanup.
         On Error GoTo ErrHandler
 
         ' Holds the last reached step, which the error dialog shows as "LastPos".
@@ -248,5 +248,6 @@ ExitHere:
 ErrHandler:
         Dim ErrorChoice As DialogResult = SayError(Err.Description & vbCr & vbCr & "Error occured in " & System.Reflection.MethodBase.GetCurrentMethod().Name & vbCr & vbCr & "Error-Number: " & Err.Number & vbCr & "LastPos: " & strTempName, MessageBoxButtons.RetryCancel)
         If ErrorChoice = DialogResult.Retry Then Resume
+        Resume ExitHere
     End Sub
 End Class

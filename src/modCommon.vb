@@ -29,7 +29,7 @@ Module modCommon
         'Special treatment for chinese
         'Taiwan and Hong Kong (Hans or Hant)
         If twoLetterCode = "ZH" Then
-            If fourLetterCode = "HANT" Or fourLetterCode = "CHT" Then
+            If fourLetterCode = "HANT" Or fourLetterCode = "CHT" Or fourLetterCode = "TW" Or fourLetterCode = "HK" Or fourLetterCode = "MO" Then
                 twoLetterCode = "EN" ' Taken out per request
             Else
                 twoLetterCode = "CN"
@@ -193,7 +193,7 @@ Module modCommon
         posA = InStr(1, strOriginal, "(")
         If posA > 0 Then
             posE = InStr(posA, strOriginal, ")")
-            If posE > 0 Then
+            If posE > 0 And InStr(Mid(strOriginal, posA + 1, posE - posA - 1), "@") > 0 Then
                 strMail = Trim(Mid(strOriginal, posA + 1, posE - posA - 1))
             End If
         End If
@@ -483,7 +483,8 @@ L0:
             subj = signer.Subject
             DoLog(LogLevels.DEBUG, "File signature subject: [" & subj & "]")
 
-            If subj.Contains("CN=selnemex GmbH,") Or subj.Contains("CN=selnemex,") Then
+            ' Verify checks the signer's certificate chain up to a trusted root.
+            If (subj.Contains("CN=selnemex GmbH,") Or subj.Contains("CN=selnemex,")) AndAlso signer.Verify() Then
                 DoLog(LogLevels.DEBUG, "Executing setup file [" & downloadFileName & "]")
                 Process.Start(downloadFileName)
             Else
@@ -493,6 +494,7 @@ L0:
 
         Catch ex As Exception
             DoLog(LogLevels.WARN, "InstallUpdate: Error downloading/checking/starting the file [" & downloadFileName & "]: " & ex.Message)
+            SayError(ex.Message)
         End Try
     End Sub
 

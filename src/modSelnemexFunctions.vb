@@ -177,14 +177,14 @@ Friend Module modSelnemexFunctions
         CleanupObject(RDOAttachments, myDocument)
 
         ' First tries the Outlook object model and falls back to writing the raw property with
-        ' value 1. A failure of the fallback is cleared, not reported.
+        ' value 2 (private). A failure of the fallback is cleared, not reported.
         On Error Resume Next
         pCurrStep = "Before updating sensitivity flag (to private) - first try"
         myCopy.Sensitivity = Outlook.OlSensitivity.olPrivate
         If Err.Number <> 0 Then
             Err.Clear()
             pCurrStep = "Before updating sensitivity flag (to private) - second try"
-            myMAPIUtils.HrSetOneProp(myCopy, PR_SENSITIVITY, CInt(1), True)
+            myMAPIUtils.HrSetOneProp(myCopy, PR_SENSITIVITY, CInt(2), True)
         End If
         Err.Clear()
 
@@ -236,8 +236,8 @@ Friend Module modSelnemexFunctions
         End If
         CleanupObject(NewParent, OldParent)
 
-' Reached from the normal path, from a refused decryption and from a failed duplicate. It
-' re-enables the incoming mail check disabled above.
+' Reached from the normal path, from a refused decryption, from a failed duplicate and from a
+' cancelled error. It re-enables the incoming mail check disabled above.
 Cleanup:
         Connect.selnemexDoNotCheckIncomming = False
         pCurrStep = "Before last cleanup"
@@ -248,9 +248,10 @@ Cleanup:
 
 errorhandler:
         Dim ret As DialogResult = SayError(Err.Description & vbCr & vbCr & "Error occured in " & MethodBase.GetCurrentMethod.Name & vbCr & vbCr & "Error-Number: " & Err.Number & vbCr & "LastPos: " & pCurrStep, MessageBoxButtons.RetryCancel)
-        ' Retry re-runs the failing statement; Cancel leaves the method with the result assigned
-        ' so far, Nothing unless the last step was reached.
+        ' Retry re-runs the failing statement; Cancel leaves the method through Cleanup with the
+        ' result assigned so far, Nothing unless the last step was reached.
         If ret = DialogResult.Retry Then Resume
+        Resume Cleanup
     End Function
 
     ''' <summary>
@@ -484,6 +485,7 @@ errorhandler:
 errorhandler:
         Dim ret As DialogResult = SayError(Err.Description & vbCr & vbCr & "Error occured in " & MethodBase.GetCurrentMethod.Name & vbCr & vbCr & "Error-Number: " & Err.Number & vbCr & "LastPos: " & pStep, MessageBoxButtons.RetryCancel)
         If ret = DialogResult.Retry Then Resume
+        Connect.selnemexDoNotCheckIncomming = False
     End Sub
 
     ''' <summary>Deletes a given mailitem (via its EntryID) moving it to the deleted items folder.
@@ -627,7 +629,7 @@ errorhandler:
         pStep = "8"
         myCopyFolder = myRoot.Folders(strRegimailCopyFolder)
         If Err.Number <> 0 Or myCopyFolder Is Nothing Then
-
+            Err.Clear()
             myCopyFolder = client.IPMRootFolder.Folders(strRegimailCopyFolder)
             If Err.Number <> 0 Or myCopyFolder Is Nothing Then
                 pStep = "9"
@@ -812,9 +814,9 @@ errorhandler:
             ' stored as it is here.
             myRdoSession.OriginalRecipients = ResolveMailaddresses(msg.Recipients)
             DoLog(3, "---> Identified original recipients: [" & myRdoSession.OriginalRecipients & "]")
+            myRdoSession.OriginalReportRequested = msg.OriginatorDeliveryReportRequested
+            myRdoSession.OriginalReadReceiptRequested = msg.ReadReceiptRequested
         End If
-        myRdoSession.OriginalReportRequested = msg.OriginatorDeliveryReportRequested
-        myRdoSession.OriginalReadReceiptRequested = msg.ReadReceiptRequested
 
         CleanupObject(msg)
 
@@ -898,7 +900,7 @@ errorhandler:
         Dim ret As DialogResult = SayError(Err.Description & vbCr & vbCr & "Error occured in " & MethodBase.GetCurrentMethod.Name & vbCr & vbCr & "Error-Number: " & Err.Number & vbCr & "LastPos: " & pStep, MessageBoxButtons.RetryCancel)
         If ret = DialogResult.Retry Then Resume
 
-        Return False
+        Resume endThisSub
 
     End Function
 

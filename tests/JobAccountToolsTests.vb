@@ -18,6 +18,13 @@ Public Class JobAccountToolsTests
         "KoZIzj0DAQcDQgAEz9l6Tc7DsjhO12APVeI89f1yXF3q+Ed0JDSCw+MAcfH+vGAlei96d8QRs+jDBqicViq/RToXMWpAf5n+XcfOk6NTMFEwHQYDVR0OBBYEFAN7" &
         "WDQBeHuHYT4GRAXtPMOdDhYcMB8GA1UdIwQYMBaAFAN7WDQBeHuHYT4GRAXtPMOdDhYcMA8GA1UdEwEB/wQFMAMBAf8wCgYIKoZIzj0EAwIDSAAwRQIhAJyN5SPV" &
         "FbhCbdqWpZqJdWS2K2ZV6FCUJz8DyoQFQLkhAiBhUQnu7QTNpkjA19wjjssGy1rL+ydbTg3f3wnbv5EodA=="
+    ''' <summary>A DER certificate for "CN=selnemex GmbH, O=selnemex" that signs itself, so no trusted root vouches for it.</summary>
+    Private Const SelfSignedVendorCertificate As String =
+        "MIIBrjCCAVOgAwIBAgIUFJkf7zgXe5fZZ1pUXBH3MOX7vEUwCgYIKoZIzj0EAwIwKzERMA8GA1UECgwIc2VsbmVtZXgxFjAUBgNVBAMMDXNlbG5lbWV4IEdtYkgwIB" &
+        "cNMjYxMjE2MDU0MjE2WhgPMjEyNjExMjIwNTQyMTZaMCsxETAPBgNVBAoMCHNlbG5lbWV4MRYwFAYDVQQDDA1zZWxuZW1leCBHbWJIMFkwEwYHKoZIzj0CAQYIKoZI" &
+        "zj0DAQcDQgAEW8cy0D78a0W6z3goPcdBJZc+p/V6cJMLgJXoaZ1widdSwZ4yG2IwfVlTO9hNctqIHoXGKjIGBFzlPc/+OmO0taNTMFEwHQYDVR0OBBYEFCstIusIc5" &
+        "0aDNLS+HAM3cJbKfAuMB8GA1UdIwQYMBaAFCstIusIc50aDNLS+HAM3cJbKfAuMA8GA1UdEwEB/wQFMAMBAf8wCgYIKoZIzj0EAwIDSQAwRgIhAM2CVvlRUZU+sFtF" &
+        "1lmsu84bn6czZVkZ+h4bheocbrhrAiEAq9BIWBQYsEKu0VV/hKOC7EjrpbUeoZUHo9Fzny/kFZs="
 
     ''' <summary>A setting file of the add-in folder, Nothing when absent.</summary>
     Private Shared Function Stored(key As String) As String
@@ -198,6 +205,10 @@ Public Class JobAccountToolsTests
         TempFile("setup.cer", Convert.FromBase64String(ForeignCertificate))
         modCommon.InstallUpdate(UpdateServer & "setup.cer")
         Assert.Equal({LG(8) & "|" & LG(84)}, DialogAnswerer.Shown)
+        ' The vendor's name alone is not enough: the signer's chain must end at a trusted root.
+        TempFile("setup.cer", Convert.FromBase64String(SelfSignedVendorCertificate))
+        modCommon.InstallUpdate(UpdateServer & "setup.cer")
+        Assert.Equal({LG(8) & "|" & LG(84), LG(8) & "|" & LG(84)}, DialogAnswerer.Shown)
     End Sub
 
     <Fact>
@@ -254,6 +265,7 @@ Public Class JobAccountToolsTests
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder [bob@b.example]"))
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder <bob@b.example>"))
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder (bob@b.example)"))
+        Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder (Sales) <bob@b.example>"))
         Assert.Equal("bob@b.example", modCommon.CleanMail("  bob@b.example "))
 
         Assert.True(modCommon.IsValidMailaddress(" Bob.Builder@B.Example "))

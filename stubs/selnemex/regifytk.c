@@ -264,7 +264,7 @@ int rtkAttGetData(void *att, void **data, int *len)
 
 /* ---- library level ---- */
 
-const char *rtkLastError(void) { return sdup(lasterr); }
+const char *rtkLastError(void) { return lasterr; }   /* stays the library's */
 
 /* ---- context ---- */
 
