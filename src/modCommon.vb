@@ -246,7 +246,11 @@ L0:
 
         For i = 1 To Len(sVal)
             sChar = Mid(sVal, i, 1)
-            If AscW(sChar) > 127 Then
+            If Char.IsSurrogatePair(sVal, i - 1) Then
+                ' A character beyond U+FFFF is one entity of its full code point.
+                sChar = "&#" & Char.ConvertToUtf32(sVal, i - 1) & ";"
+                i = i + 1
+            ElseIf AscW(sChar) > 127 Then
                 sChar = "&#" & AscW(sChar) & ";"
             End If
             lastSegment = lastSegment & sChar

@@ -288,11 +288,12 @@ Public Class JobAccountToolsTests
 
         Dim ascii = New String("a"c, 60)
         Assert.Equal(ascii & "Gr&#252;&#223;e caf&#233;", modCommon.HTMLEntityEncode(ascii & "Grüße café"))
-        ' An entity is the character's Unicode number whatever the system's code page: a Russian name stays Russian.
+        ' An entity is the character's Unicode number whatever the system's code page: a Russian name stays Russian, a character beyond U+FFFF is one entity.
         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU")
         Try
             Assert.Equal("&#1046;&#1072;&#1085;&#1085;&#1072; M&#252;ller", modCommon.HTMLEntityEncode("Жанна Müller"))
+            Assert.Equal("&#20013;&#25991; &#128512;", modCommon.HTMLEntityEncode("中文 😀"))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
