@@ -193,7 +193,7 @@ Module modCommon
         posA = InStr(1, strOriginal, "(")
         If posA > 0 Then
             posE = InStr(posA, strOriginal, ")")
-            If posE > 0 And InStr(Mid(strOriginal, posA + 1, posE - posA - 1), "@") > 0 Then
+            If posE > 0 AndAlso InStr(Mid(strOriginal, posA + 1, posE - posA - 1), "@") > 0 Then
                 strMail = Trim(Mid(strOriginal, posA + 1, posE - posA - 1))
             End If
         End If

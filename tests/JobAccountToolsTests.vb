@@ -262,10 +262,13 @@ Public Class JobAccountToolsTests
 
     <Fact>
     Public Sub MailAddressRules()
+        StartHost()
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder [bob@b.example]"))
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder <bob@b.example>"))
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder (bob@b.example)"))
         Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder (Sales) <bob@b.example>"))
+        Assert.Equal("bob@b.example", modCommon.CleanMail("Bob Builder (Sales <bob@b.example>"))
+        Assert.Empty(DialogAnswerer.Shown)
         Assert.Equal("bob@b.example", modCommon.CleanMail("  bob@b.example "))
 
         Assert.True(modCommon.IsValidMailaddress(" Bob.Builder@B.Example "))
